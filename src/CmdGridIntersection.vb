@@ -103,7 +103,7 @@ Public Class CmdGridIntersection
         Using t As New Transaction(doc, rm.GetString("Msg_GridMark_Log"))
             t.Start()
 
-            For Each data In intersectData
+            For Each data As (xyz As XYZ, name As String) In intersectData
                 ' 使用 SketchPlane 的高度
                 Dim refZ As Double = activeView.SketchPlane.GetPlane().Origin.Z
                 Dim markerOrigin As New XYZ(data.xyz.X, data.xyz.Y, refZ)

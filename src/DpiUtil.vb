@@ -1,28 +1,67 @@
+Imports System.Drawing
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
-Imports System.Drawing
-
-Module DpiUtil
-<DllImport("gdi32.dll")>
-Private Function GetDeviceCaps(hdc As IntPtr, nIndex As Integer) As Integer
-End Function
 
 ''' <summary>
-''' Returns horizontal DPI relative to the 96 dpi baseline, so 144 dpi gives 1.5. The device context
-''' is released before the Graphics object is disposed.
+''' Static helpers only; the private constructor blocks instances.
 ''' </summary>
-Friend Function GetDpiScale(form As Form) As Single
-    Dim g = form.CreateGraphics
-    Dim hdc As IntPtr = g.GetHdc()
-    ' Index for horizontal logical pixels per inch.
-    Const LOGPIXELSX As Integer = 88
-    Dim dpi As Integer = GetDeviceCaps(hdc, LOGPIXELSX)
-    g.ReleaseHdc(hdc)
-    g.Dispose()
-    Return dpi / 96.0!
-End Function
+Public NotInheritable Class DpiUtil
+    Private Sub New()
+    End Sub
 
-Friend Sub ScaleFormAll(form As Form, scale As Single)
+    <DllImport("user32.dll")>
+    Private Shared Function SetProcessDPIAware() As Boolean
+    End Function
+
+    ''' <summary>
+    ''' SetProcessDPIAware exists from Windows Vista (major version 6); any failure is swallowed
+    ''' so startup continues.
+    ''' </summary>
+    Public Shared Sub EnableDpiAwareness()
+        Try
+            If Environment.OSVersion.Version.Major >= 6 Then
+                SetProcessDPIAware()
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' 96 DPI is 100%, so 144 DPI returns 1.5. Without a control, the screen is measured.
+    ''' </summary>
+    Public Shared Function GetDpiScale(Optional ctrl As Control = Nothing) As Single
+        Dim gfx As Graphics = Nothing
+        Try
+            If ctrl IsNot Nothing Then
+                gfx = ctrl.CreateGraphics()
+            Else
+                gfx = Graphics.FromHwnd(IntPtr.Zero)
+            End If
+            Return gfx.DpiX / 96.0F
+        Finally
+            If gfx IsNot Nothing Then gfx.Dispose()
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Single products are rounded to Integer, so 75 * 1.25 = 93.75 becomes 94.
+    ''' </summary>
+    Public Shared Function ScaleSize(orig As Size, scale As Single) As Size
+        Return New Size(orig.Width * scale, orig.Height * scale)
+    End Function
+
+    Public Shared Function ScalePadding(orig As Padding, scale As Single) As Padding
+        Return New Padding(orig.Left * scale, orig.Top * scale, orig.Right * scale, orig.Bottom * scale)
+    End Function
+
+    ''' <summary>
+    ''' The new Font belongs to the caller, who must dispose it.
+    ''' </summary>
+    Public Shared Function ScaleFont(origFont As Font, scale As Single) As Font
+        Return New Font(origFont.FontFamily, origFont.Size * scale, origFont.Style)
+    End Function
+
+Friend Shared Sub ScaleFormAll(form As Form, scale As Single)
     ' At a scale of 1.0 nothing would change, so it exits early.
     If scale = 1.0 Then Exit Sub
 
@@ -35,7 +74,7 @@ End Sub
 ''' <summary>
 ''' Recurses into nested controls, rounding each value with CInt at every level.
 ''' </summary>
-Friend Sub ScaleControlAll(ctrl As Control, scale As Single)
+Friend Shared Sub ScaleControlAll(ctrl As Control, scale As Single)
     If scale = 1.0 Then Exit Sub
     ' 基本位置大小
     ctrl.Left = CInt(ctrl.Left * scale)
@@ -61,4 +100,4 @@ Friend Sub ScaleControlAll(ctrl As Control, scale As Single)
     Next
 End Sub
 
-End Module
+End Class

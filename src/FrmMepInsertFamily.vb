@@ -1,4 +1,5 @@
 Imports Autodesk.Revit.DB
+Imports Color = System.Drawing.Color
 
 Public Class FrmMepInsertFamily
     Inherits Form

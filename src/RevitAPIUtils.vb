@@ -481,6 +481,18 @@ Public Module RevitAPIUtils
         Return familyTypes
     End Function
     ''' <summary>
+    ''' The MEP categories whose family types the family insert command places from CAD blocks.
+    ''' </summary>
+    Public Function GetMepBuiltInCategories() As List(Of BuiltInCategory)
+        Return New List(Of BuiltInCategory) From {
+            BuiltInCategory.OST_PipeFitting, BuiltInCategory.OST_PipeAccessory,
+            BuiltInCategory.OST_DuctFitting, BuiltInCategory.OST_DuctAccessory, BuiltInCategory.OST_DuctTerminal,
+            BuiltInCategory.OST_MechanicalEquipment, BuiltInCategory.OST_PlumbingFixtures, BuiltInCategory.OST_Sprinklers,
+            BuiltInCategory.OST_ElectricalFixtures, BuiltInCategory.OST_ElectricalEquipment,
+            BuiltInCategory.OST_LightingFixtures, BuiltInCategory.OST_LightingDevices}
+    End Function
+
+    ''' <summary>
     ''' 根據分類、族名稱和類型名稱獲取FamilySymbol
     ''' </summary>
     Public Function FindFamilySymbol(doc As Document, bic As BuiltInCategory, famName As String, famType As String) As FamilySymbol
