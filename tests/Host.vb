@@ -1,0 +1,120 @@
+Imports System.IO
+Imports System.Reflection
+
+''' <summary>What a command run returned and printed.</summary>
+Public Class CommandRun
+    Public Result As Result
+    Public Message As String
+    Public Output As String
+End Class
+
+''' <summary>Runs commands the way the host does, and drives the add-in's windows on screen.</summary>
+Public Module Host
+    Private ReadOnly Steps As New Queue(Of Func(Of Form, Boolean))
+    Private WithEvents Ticker As New Timer With {.Interval = 40}
+    Private Failure As Exception
+
+    Public Function NewApp(doc As Document) As UIApplication
+        Return New UIApplication(New Autodesk.Revit.ApplicationServices.Application(), New UIDocument(doc))
+    End Function
+
+    ''' <summary>Calls Execute with the console answering the picks, then checks every expected window showed.</summary>
+    Public Function Run(command As IExternalCommand, app As UIApplication, Optional picks As String = "") As CommandRun
+        Dim out As New StringWriter()
+        Dim oldOut = Console.Out, oldIn = Console.In
+        Console.SetOut(out)
+        Console.SetIn(New StringReader(picks))
+        Try
+            Dim message As String = ""
+            Dim result = command.Execute(New ExternalCommandData(app), message, New ElementSet())
+            Finish()
+            Return New CommandRun With {.Result = result, .Message = message, .Output = out.ToString()}
+        Finally
+            Console.SetOut(oldOut)
+            Console.SetIn(oldIn)
+        End Try
+    End Function
+
+    ''' <summary>Runs the raised external events as the host does when idle, printing to the returned text.</summary>
+    Public Function RunEvents(app As UIApplication) As String
+        Dim out As New StringWriter()
+        Dim oldOut = Console.Out
+        Console.SetOut(out)
+        Try
+            ExternalEvent.RunPending(app)
+        Finally
+            Console.SetOut(oldOut)
+        End Try
+        Return out.ToString()
+    End Function
+
+    ''' <summary>The next window of type T that shows is handed to the action.</summary>
+    Public Sub OnForm(Of T As Form)(action As Action(Of T))
+        Steps.Enqueue(Function(f)
+                          If Not TypeOf f Is T Then Return False
+                          action(DirectCast(f, T))
+                          Return True
+                      End Function)
+        Ticker.Start()
+    End Sub
+
+    ''' <summary>The next message box is handed its text, then closed.</summary>
+    Public Sub OnMessageBox(action As Action(Of String))
+        Steps.Enqueue(Function(f)
+                          Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                          If text Is Nothing Then Return False
+                          action(CStr(text.GetValue(f)))
+                          f.Close()
+                          Return True
+                      End Function)
+        Ticker.Start()
+    End Sub
+
+    Private Sub Ticker_Tick(sender As Object, e As EventArgs) Handles Ticker.Tick
+        If Steps.Count = 0 Then
+            Ticker.Stop()
+            Return
+        End If
+        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible).ToList()
+            Try
+                If Steps.Peek()(f) Then Steps.Dequeue()
+            Catch ex As Exception
+                Failure = ex
+                Steps.Clear()
+                For Each open In Application.OpenForms.Cast(Of Form)().ToList()
+                    open.Close()
+                Next
+            End Try
+            Exit For
+        Next
+    End Sub
+
+    Public Sub Finish()
+        Ticker.Stop()
+        Dim missed = Steps.Count
+        Steps.Clear()
+        Dim err = Failure
+        Failure = Nothing
+        If err IsNot Nothing Then Throw New Exception(err.Message, err)
+        If missed > 0 Then Throw New Exception($"{missed} expected window(s) did not show.")
+    End Sub
+
+    ''' <summary>A private field of a window (its controls).</summary>
+    Public Function Field(Of T)(owner As Object, name As String) As T
+        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
+    End Function
+
+    ''' <summary>The first control of type T inside the window whose text is the given one.</summary>
+    Public Function Find(Of T As Control)(parent As Control, Optional text As String = Nothing) As T
+        For Each c As Control In parent.Controls
+            If TypeOf c Is T AndAlso (text Is Nothing OrElse c.Text = text) Then Return DirectCast(c, T)
+            Dim inner = Find(Of T)(c, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Public Function Strings(key As String) As String
+        Return New Resources.ResourceManager("GarveDex.Strings", GetType(GarveDex.App).Assembly).GetString(key)
+    End Function
+End Module
