@@ -101,7 +101,10 @@ Public Module Host
 
     ''' <summary>A private field of a window (its controls).</summary>
     Public Function Field(Of T)(owner As Object, name As String) As T
-        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
+        ' A WithEvents field is stored as _name behind a property.
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim f = If(owner.GetType().GetField(name, flags), owner.GetType().GetField("_" & name, flags))
+        Return DirectCast(f.GetValue(owner), T)
     End Function
 
     ''' <summary>The first control of type T inside the window whose text is the given one.</summary>
