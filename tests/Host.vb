@@ -10,7 +10,7 @@ End Class
 
 ''' <summary>Runs commands the way the host does, and drives the add-in's windows on screen.</summary>
 Public Module Host
-    Private ReadOnly Steps As New Queue(Of Func(Of Form, Boolean))
+    Private ReadOnly Steps As New Queue(Of (Matches As Func(Of Form, Boolean), Act As Action(Of Form)))
     Private WithEvents Ticker As New Timer With {.Interval = 40}
     Private Failure As Exception
 
@@ -50,23 +50,20 @@ Public Module Host
 
     ''' <summary>The next window of type T that shows is handed to the action.</summary>
     Public Sub OnForm(Of T As Form)(action As Action(Of T))
-        Steps.Enqueue(Function(f)
-                          If Not TypeOf f Is T Then Return False
-                          action(DirectCast(f, T))
-                          Return True
-                      End Function)
+        Steps.Enqueue((Function(f) TypeOf f Is T, Sub(f) action(DirectCast(f, T))))
         Ticker.Start()
     End Sub
 
     ''' <summary>The next message box is handed its text, then closed.</summary>
     Public Sub OnMessageBox(action As Action(Of String))
-        Steps.Enqueue(Function(f)
-                          Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                          If text Is Nothing Then Return False
-                          action(CStr(text.GetValue(f)))
-                          f.Close()
-                          Return True
-                      End Function)
+        Dim text = Function(f As Form) f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Steps.Enqueue((Function(f) text(f) IsNot Nothing,
+                       Sub(f)
+                           action(CStr(text(f).GetValue(f)))
+                           ' Mono leaves the closed box to the finalizer, which must not touch its owner.
+                           f.Owner = Nothing
+                           f.Close()
+                       End Sub))
         Ticker.Start()
     End Sub
 
@@ -75,18 +72,24 @@ Public Module Host
             Ticker.Stop()
             Return
         End If
-        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible).ToList()
-            Try
-                If Steps.Peek()(f) Then Steps.Dequeue()
-            Catch ex As Exception
-                Failure = ex
-                Steps.Clear()
-                For Each open In Application.OpenForms.Cast(Of Form)().ToList()
-                    open.Close()
-                Next
-            End Try
-            Exit For
-        Next
+        ' The step is taken off before it acts, and acts after this tick returns: its action may
+        ' open a modal window, whose message loop must tick again.
+        Dim nextStep = Steps.Peek()
+        Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso nextStep.Matches(x))
+        If f Is Nothing Then Return
+        Steps.Dequeue()
+        f.BeginInvoke(New MethodInvoker(
+            Sub()
+                Try
+                    nextStep.Act(f)
+                Catch ex As Exception
+                    Failure = ex
+                    Steps.Clear()
+                    For Each open In Application.OpenForms.Cast(Of Form)().ToList()
+                        open.Close()
+                    Next
+                End Try
+            End Sub))
     End Sub
 
     Public Sub Finish()
