@@ -1,6 +1,5 @@
 Imports GarveDex
 Imports ClosedXML.Excel
-Imports System.Reflection
 
 Public Class ExportScheduleTests
 
@@ -19,8 +18,7 @@ Public Class ExportScheduleTests
 
     ''' <summary>Answers the save dialog with a file, or cancels it when the file is Nothing.</summary>
     Private Shared Sub Answer(file As String)
-        OnForm(Of Form)(Sub(f)
-                            Dim dialog = DirectCast(f.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), SaveFileDialog)
+        OnDialog(Of SaveFileDialog)(Sub(dialog, f)
                             Assert.Equal("Project.xlsx", dialog.FileName)
                             Assert.Equal(Strings("CmdExportSchedule_FileFilter"), dialog.Filter)
                             If file Is Nothing Then

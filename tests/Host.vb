@@ -10,7 +10,9 @@ End Class
 
 ''' <summary>Runs commands the way the host does, and drives the add-in's windows on screen.</summary>
 Public Module Host
-    Private ReadOnly Steps As New Queue(Of (Matches As Func(Of Form, Boolean), Act As Action(Of Form)))
+    Private ReadOnly Steps As New List(Of (Matches As Func(Of Form, Boolean), Act As Action(Of Form)))
+    ' While a step acts, the steps it adds come before the ones expected earlier.
+    Private nestedAt As Integer = -1
     Private WithEvents Ticker As New Timer With {.Interval = 40}
     Private Failure As Exception
 
@@ -50,20 +52,34 @@ Public Module Host
 
     ''' <summary>The next window of type T that shows is handed to the action.</summary>
     Public Sub OnForm(Of T As Form)(action As Action(Of T))
-        Steps.Enqueue((Function(f) TypeOf f Is T, Sub(f) action(DirectCast(f, T))))
-        Ticker.Start()
+        Expect(Function(f) TypeOf f Is T, Sub(f) action(DirectCast(f, T)))
+    End Sub
+
+    ''' <summary>The next common dialog of type T (a file or colour dialog) is handed to the action with its window.</summary>
+    Public Sub OnDialog(Of T As CommonDialog)(action As Action(Of T, Form))
+        Dim owner = Function(f As Form) TryCast(f.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), T)
+        Expect(Function(f) owner(f) IsNot Nothing, Sub(f) action(owner(f), f))
     End Sub
 
     ''' <summary>The next message box is handed its text, then closed.</summary>
     Public Sub OnMessageBox(action As Action(Of String))
         Dim text = Function(f As Form) f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Steps.Enqueue((Function(f) text(f) IsNot Nothing,
-                       Sub(f)
-                           action(CStr(text(f).GetValue(f)))
-                           ' Mono leaves the closed box to the finalizer, which must not touch its owner.
-                           f.Owner = Nothing
-                           f.Close()
-                       End Sub))
+        Expect(Function(f) text(f) IsNot Nothing,
+               Sub(f)
+                   action(CStr(text(f).GetValue(f)))
+                   ' Mono leaves the closed box to the finalizer, which must not touch its owner.
+                   f.Owner = Nothing
+                   f.Close()
+               End Sub)
+    End Sub
+
+    Private Sub Expect(matches As Func(Of Form, Boolean), act As Action(Of Form))
+        If nestedAt >= 0 Then
+            Steps.Insert(nestedAt, (matches, act))
+            nestedAt += 1
+        Else
+            Steps.Add((matches, act))
+        End If
         Ticker.Start()
     End Sub
 
@@ -74,13 +90,14 @@ Public Module Host
         End If
         ' The step is taken off before it acts, and acts after this tick returns: its action may
         ' open a modal window, whose message loop must tick again.
-        Dim nextStep = Steps.Peek()
+        Dim nextStep = Steps(0)
         Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso nextStep.Matches(x))
         If f Is Nothing Then Return
-        Steps.Dequeue()
+        Steps.RemoveAt(0)
         f.BeginInvoke(New MethodInvoker(
             Sub()
                 Try
+                    nestedAt = 0
                     nextStep.Act(f)
                 Catch ex As Exception
                     Failure = ex
@@ -88,6 +105,8 @@ Public Module Host
                     For Each open In Application.OpenForms.Cast(Of Form)().ToList()
                         open.Close()
                     Next
+                Finally
+                    nestedAt = -1
                 End Try
             End Sub))
     End Sub
