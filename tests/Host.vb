@@ -15,6 +15,7 @@ Public Module Host
     Private nestedAt As Integer = -1
     Private WithEvents Ticker As New Timer With {.Interval = 40}
     Private Failure As Exception
+    Private strayTicks As Integer
 
     Public Function NewApp(doc As Document) As UIApplication
         Return New UIApplication(New Autodesk.Revit.ApplicationServices.Application(), New UIDocument(doc))
@@ -27,6 +28,7 @@ Public Module Host
         Console.SetOut(out)
         Console.SetIn(New StringReader(picks))
         Try
+            Ticker.Start()
             Dim message As String = ""
             Dim result = command.Execute(New ExternalCommandData(app), message, New ElementSet())
             Finish()
@@ -35,6 +37,23 @@ Public Module Host
             Console.SetOut(oldOut)
             Console.SetIn(oldIn)
         End Try
+    End Function
+
+    ''' <summary>Runs an action on an open window with the console answering its picks; returns what it printed.</summary>
+    Public Function Answering(picks As String, action As Action) As String
+        Dim out As New StringWriter()
+        Dim oldOut = Console.Out, oldIn = Console.In
+        Console.SetOut(out)
+        Console.SetIn(New StringReader(picks))
+        Try
+            Ticker.Start()
+            action()
+            Finish()
+        Finally
+            Console.SetOut(oldOut)
+            Console.SetIn(oldIn)
+        End Try
+        Return out.ToString()
     End Function
 
     ''' <summary>Runs the raised external events as the host does when idle, printing to the returned text.</summary>
@@ -69,7 +88,7 @@ Public Module Host
                    action(CStr(text(f).GetValue(f)))
                    ' Mono leaves the closed box to the finalizer, which must not touch its owner.
                    f.Owner = Nothing
-                   f.Close()
+                   f.DialogResult = DialogResult.OK
                End Sub)
     End Sub
 
@@ -85,7 +104,14 @@ Public Module Host
 
     Private Sub Ticker_Tick(sender As Object, e As EventArgs) Handles Ticker.Tick
         If Steps.Count = 0 Then
-            Ticker.Stop()
+            ' A modal window that no step expects would block the run: after 3 s it fails the test.
+            Dim stray = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.Modal)
+            strayTicks = If(stray Is Nothing, 0, strayTicks + 1)
+            If strayTicks > 75 Then
+                Failure = New Exception($"An unexpected window showed: {stray.Text}")
+                stray.DialogResult = DialogResult.Cancel
+                strayTicks = 0
+            End If
             Return
         End If
         ' The step is taken off before it acts, and acts after this tick returns: its action may
