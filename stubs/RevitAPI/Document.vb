@@ -129,14 +129,8 @@ Namespace Autodesk.Revit.DB
         Public Function [Set](value As Double) As Boolean
             Return Store(StorageType.Double, value)
         End Function
-        Public Function [Set](value As Integer) As Boolean
-            Return Store(StorageType.Integer, value)
-        End Function
         Public Function [Set](value As String) As Boolean
             Return Store(StorageType.String, value)
-        End Function
-        Public Function [Set](value As ElementId) As Boolean
-            Return Store(StorageType.ElementId, value)
         End Function
 
         Private Function Store(kind As StorageType, value As Object) As Boolean
@@ -219,9 +213,6 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Public Function Geometry(options As Options) As GeometryElement
-            Return GeometryData
-        End Function
-        Public Function get_Geometry(options As Options) As GeometryElement
             Return GeometryData
         End Function
 
@@ -373,46 +364,33 @@ Namespace Autodesk.Revit.DB
         End Sub
     End Class
 
-    Public Enum TransactionStatus
-        Uninitialized
-        Started
-        Committed
-        RolledBack
-    End Enum
-
     Public Class Transaction
         Implements IDisposable
 
         Private ReadOnly _doc As Document
         Public ReadOnly Property Name As String
-        Private _status As TransactionStatus = TransactionStatus.Uninitialized
+        Private _started As Boolean
 
         Public Sub New(doc As Document, name As String)
             _doc = doc
             Me.Name = name
         End Sub
 
-        Public Function Start() As TransactionStatus
+        Public Sub Start()
             _doc.BeginChanges()
-            _status = TransactionStatus.Started
-            Return _status
-        End Function
+            _started = True
+        End Sub
 
-        Public Function Commit() As TransactionStatus
-            If _status <> TransactionStatus.Started Then Throw New Exceptions.InvalidOperationException("The transaction has not been started.")
+        Public Sub Commit()
+            If Not _started Then Throw New Exceptions.InvalidOperationException("The transaction has not been started.")
             _doc.EndChanges(True)
-            _status = TransactionStatus.Committed
-            Return _status
-        End Function
+            _started = False
+        End Sub
 
-        Public Function RollBack() As TransactionStatus
-            If _status = TransactionStatus.Started Then _doc.EndChanges(False)
-            _status = TransactionStatus.RolledBack
-            Return _status
-        End Function
-
+        ''' <summary>Disposing a started transaction that was not committed rolls its changes back.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            RollBack()
+            If _started Then _doc.EndChanges(False)
+            _started = False
         End Sub
     End Class
 
@@ -485,9 +463,6 @@ Namespace Autodesk.Revit.DB
         End Function
         Public Function ToElements() As IList(Of Element)
             Return _items.ToList()
-        End Function
-        Public Function ToElementIds() As ICollection(Of ElementId)
-            Return _items.Select(Function(e) e.Id).ToList()
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of Element) Implements IEnumerable(Of Element).GetEnumerator

@@ -48,12 +48,6 @@ Namespace Autodesk.Revit.DB
         Public Function Add(v As XYZ) As XYZ
             Return Me + v
         End Function
-        Public Function Subtract(v As XYZ) As XYZ
-            Return Me - v
-        End Function
-        Public Function Multiply(f As Double) As XYZ
-            Return Me * f
-        End Function
         Public Function IsAlmostEqualTo(p As XYZ) As Boolean
             Return DistanceTo(p) < 0.000001
         End Function
@@ -93,11 +87,6 @@ Namespace Autodesk.Revit.DB
             Me.Green = green
             Me.Blue = blue
         End Sub
-        Public ReadOnly Property IsValid As Boolean
-            Get
-                Return True
-            End Get
-        End Property
         Public Overrides Function ToString() As String
             Return $"RGB({Red},{Green},{Blue})"
         End Function
@@ -146,7 +135,6 @@ Namespace Autodesk.Revit.DB
         Public Property Min As XYZ
         Public Property Max As XYZ
         Public Property Transform As Transform = Transform.Identity
-        Public Property Enabled As Boolean = True
     End Class
 
     Public Class Plane
@@ -162,8 +150,6 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Class Options
-        Public Property View As View
-        Public Property ComputeReferences As Boolean
     End Class
 
     Public Class GeometryObject
@@ -224,25 +210,16 @@ Namespace Autodesk.Revit.DB
         Public Sub New(points As IEnumerable(Of XYZ))
             _points = points.ToList()
         End Sub
-        Public Function GetCoordinates() As IList(Of XYZ)
-            Return _points
-        End Function
     End Class
 
     Public Class Solid
         Inherits GeometryObject
-        Public Property Volume As Double
     End Class
 
     Public MustInherit Class Curve
         Inherits GeometryObject
         Public MustOverride Function GetEndPoint(index As Integer) As XYZ
         Public MustOverride Function CreateTransformed(t As Transform) As Curve
-        Public ReadOnly Property Length As Double
-            Get
-                Return GetEndPoint(0).DistanceTo(GetEndPoint(1))
-            End Get
-        End Property
     End Class
 
     Public Enum SetComparisonResult
@@ -421,7 +398,6 @@ Namespace Autodesk.Revit.DB
 
     Public Class UnitTypeId
         Public Shared ReadOnly Property Millimeters As New ForgeTypeId("autodesk.unit.unit:millimeters")
-        Public Shared ReadOnly Property Feet As New ForgeTypeId("autodesk.unit.unit:feet")
     End Class
 
     Public Class UnitUtils

@@ -103,7 +103,7 @@ Namespace Autodesk.Revit.DB
     Public Class MEPModel
         Public ReadOnly Property ConnectorManager As ConnectorManager
         Public Sub New(owner As Element)
-            ConnectorManager = New ConnectorManager(owner)
+            ConnectorManager = New ConnectorManager()
         End Sub
     End Class
 
@@ -121,11 +121,6 @@ Namespace Autodesk.Revit.DB
         Public ReadOnly Property Size As Integer
             Get
                 Return _items.Count
-            End Get
-        End Property
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
             End Get
         End Property
         Public Sub Insert(c As Connector)
@@ -183,11 +178,7 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Class ConnectorManager
-        Public ReadOnly Property Owner As Element
         Public ReadOnly Property Connectors As New ConnectorSet()
-        Public Sub New(owner As Element)
-            Me.Owner = owner
-        End Sub
     End Class
 
     ''' <summary>A pipe or duct: a LocationCurve with an end connector at each end.</summary>
@@ -201,7 +192,7 @@ Namespace Autodesk.Revit.DB
         End Sub
 
         Private Sub MakeConnectors()
-            _connectors = New ConnectorManager(Me)
+            _connectors = New ConnectorManager()
             _connectors.Connectors.Insert(New Connector(Me, 0))
             _connectors.Connectors.Insert(New Connector(Me, 1))
         End Sub

@@ -133,13 +133,6 @@ Namespace Autodesk.Revit.UI
             End SyncLock
             Return ExternalEventRequest.Accepted
         End Function
-        Public ReadOnly Property IsPending As Boolean
-            Get
-                SyncLock Pending
-                    Return Pending.Contains(Me)
-                End SyncLock
-            End Get
-        End Property
 
         ''' <summary>Runs every raised handler once, in the order raised (the host's idle work).</summary>
         Public Shared Function RunPending(app As UIApplication) As Integer
