@@ -23,20 +23,10 @@ Public Module Host
 
     ''' <summary>Calls Execute with the console answering the picks, then checks every expected window showed.</summary>
     Public Function Run(command As IExternalCommand, app As UIApplication, Optional picks As String = "") As CommandRun
-        Dim out As New StringWriter()
-        Dim oldOut = Console.Out, oldIn = Console.In
-        Console.SetOut(out)
-        Console.SetIn(New StringReader(picks))
-        Try
-            Ticker.Start()
-            Dim message As String = ""
-            Dim result = command.Execute(New ExternalCommandData(app), message, New ElementSet())
-            Finish()
-            Return New CommandRun With {.Result = result, .Message = message, .Output = out.ToString()}
-        Finally
-            Console.SetOut(oldOut)
-            Console.SetIn(oldIn)
-        End Try
+        Dim message As String = ""
+        Dim result As Result
+        Dim output = Answering(picks, Sub() result = command.Execute(New ExternalCommandData(app), message, New ElementSet()))
+        Return New CommandRun With {.Result = result, .Message = message, .Output = output}
     End Function
 
     ''' <summary>Runs an action on an open window with the console answering its picks; returns what it printed.</summary>
@@ -56,17 +46,9 @@ Public Module Host
         Return out.ToString()
     End Function
 
-    ''' <summary>Runs the raised external events as the host does when idle, printing to the returned text.</summary>
+    ''' <summary>Runs the raised external events as the host does when idle, returning what they printed.</summary>
     Public Function RunEvents(app As UIApplication) As String
-        Dim out As New StringWriter()
-        Dim oldOut = Console.Out
-        Console.SetOut(out)
-        Try
-            ExternalEvent.RunPending(app)
-        Finally
-            Console.SetOut(oldOut)
-        End Try
-        Return out.ToString()
+        Return Answering("", Sub() ExternalEvent.RunPending(app))
     End Function
 
     ''' <summary>The next window of type T that shows is handed to the action.</summary>
