@@ -10,7 +10,7 @@ Public Class FilterSyncTests
             doc.AddElement(New ParameterFilterElement With {.Name = name})
         Next
         doc.AddElement(New FillPatternElement With {.Name = "實體", .Pattern = New FillPattern With {.IsSolidFill = True}})
-        Dim a = doc.AddElement(New ViewPlan With {.Name = "B 樣板", .IsTemplate = True})
+        doc.AddElement(New ViewPlan With {.Name = "B 樣板", .IsTemplate = True})
         doc.AddElement(New ViewPlan With {.Name = "A 樣板", .IsTemplate = True})
         doc.ActiveView = doc.AddElement(New ViewPlan With {.Name = "1F"})
         Using t As New Transaction(doc, "setup")
