@@ -1,7 +1,8 @@
-' Stand-in for Revit, the host program: opens the sample project, creates GarveDex.<Command> from
-' GarveDex.dll by assembly path and class name as a ribbon button does, calls its Execute, keeps a
-' WinForms message loop while the add-in's modeless windows are open (running raised external
-' events when idle), then prints the result and the document's elements.
+' Stand-in for Revit, the host program: opens the sample project and runs the given commands in
+' turn on it, as ribbon buttons clicked one after another. For each it creates GarveDex.<Command>
+' from GarveDex.dll by assembly path and class name, calls its Execute, keeps a WinForms message
+' loop while the add-in's modeless windows are open (running raised external events when idle) and
+' prints the result. At the end it prints the application's state and the document's elements.
 Imports System.IO
 Imports System.Reflection
 Imports WinForms = System.Windows.Forms
@@ -12,38 +13,55 @@ Module Program
         Dim assemblyPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GarveDex.dll")
         Dim addin = Assembly.LoadFrom(assemblyPath)
         If args.Length = 0 Then
-            Console.WriteLine("Usage: RevitHost <CommandClass> [selected element ids...]")
+            Console.WriteLine("Usage: RevitHost <CommandClass> [selected element ids...] [<CommandClass> [ids...] ...]")
             For Each t In addin.GetTypes().Where(Function(x) GetType(IExternalCommand).IsAssignableFrom(x)).OrderBy(Function(x) x.Name)
                 Console.WriteLine("  " & t.Name)
             Next
             Return 0
         End If
 
+        ' Each command name, with the ids that follow it as the selection it runs on.
+        Dim steps As New List(Of (name As String, ids As List(Of ElementId)))
+        For Each a In args
+            Dim id As Integer
+            Dim commandType = addin.GetType("GarveDex." & a)
+            If Integer.TryParse(a, id) AndAlso steps.Count > 0 Then
+                steps.Last().ids.Add(New ElementId(id))
+            ElseIf commandType Is Nothing OrElse Not GetType(IExternalCommand).IsAssignableFrom(commandType) Then
+                Console.Error.WriteLine($"No command class GarveDex.{a} in {assemblyPath}.")
+                Return 2
+            Else
+                steps.Add((a, New List(Of ElementId)))
+            End If
+        Next
+
         Dim uidoc = SampleProject.Build()
         Dim doc = uidoc.Document
         Dim uiapp As New UIApplication(New Autodesk.Revit.ApplicationServices.Application(), uidoc)
-        uidoc.Selection.SetElementIds(args.Skip(1).Select(Function(a) New ElementId(Integer.Parse(a))).ToList())
-
-        Dim command = TryCast(addin.CreateInstance("GarveDex." & args(0)), IExternalCommand)
-        If command Is Nothing Then
-            Console.Error.WriteLine($"No command class GarveDex.{args(0)} in {assemblyPath}.")
-            Return 2
-        End If
-        Dim message As String = ""
-        Dim result = command.Execute(New ExternalCommandData(uiapp), message, New ElementSet())
-
-        If WinForms.Application.OpenForms.Count > 0 Then
-            Dim loopContext As New WinForms.ApplicationContext()
-            AddHandler WinForms.Application.Idle, Sub()
+        Dim loopContext As WinForms.ApplicationContext = Nothing
+        AddHandler WinForms.Application.Idle, Sub()
+                                             ReleaseClosedMessageBoxes()
+                                             If loopContext Is Nothing Then Return
                                              ExternalEvent.RunPending(uiapp)
                                              If WinForms.Application.OpenForms.Count = 0 Then loopContext.ExitThread()
                                          End Sub
-            WinForms.Application.Run(loopContext)
-        End If
-        ExternalEvent.RunPending(uiapp)
 
-        Console.WriteLine($"Result: {result}")
-        If Not String.IsNullOrEmpty(message) Then Console.WriteLine($"Message: {message}")
+        For Each s In steps
+            uidoc.Selection.SetElementIds(s.ids)
+            Dim command = DirectCast(addin.CreateInstance("GarveDex." & s.name), IExternalCommand)
+            Dim message As String = ""
+            Dim result = command.Execute(New ExternalCommandData(uiapp), message, New ElementSet())
+            If WinForms.Application.OpenForms.Count > 0 Then
+                loopContext = New WinForms.ApplicationContext()
+                WinForms.Application.Run(loopContext)
+                loopContext = Nothing
+            End If
+            ExternalEvent.RunPending(uiapp)
+            ReleaseClosedMessageBoxes()
+            Console.WriteLine($"Result: {result}")
+            If Not String.IsNullOrEmpty(message) Then Console.WriteLine($"Message: {message}")
+        Next
+
         Dim bg = uiapp.Application.BackgroundColor
         Console.WriteLine($"Background: {bg}")
         Console.WriteLine($"Active view: {doc.ActiveView.Id} {doc.ActiveView.Name}")
@@ -56,6 +74,24 @@ Module Program
         Next
         Return 0
     End Function
+
+    ''' <summary>The message boxes seen open and not yet released.</summary>
+    Private ReadOnly messageBoxes As New List(Of WinForms.Form)
+
+    ''' <summary>
+    ''' Mono leaves a closed message box to its finalizer, which detaches it from its owner form and
+    ''' lays that form out again; at exit the owner's font may already be finalized, and the run ends
+    ''' with a GDI+ exception. So each message box is detached and disposed once it has closed.
+    ''' </summary>
+    Private Sub ReleaseClosedMessageBoxes()
+        Dim open = WinForms.Application.OpenForms.Cast(Of WinForms.Form)().ToList()
+        messageBoxes.AddRange(open.Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso Not messageBoxes.Contains(f)))
+        For Each box In messageBoxes.Where(Function(f) Not open.Contains(f)).ToList()
+            box.Owner = Nothing
+            box.Dispose()
+            messageBoxes.Remove(box)
+        Next
+    End Sub
 
     Private Function Describe(e As Element) As String
         Dim parts As New List(Of String) From {$"{e.Id} {e.GetType().Name} ""{e.Name}"""}
