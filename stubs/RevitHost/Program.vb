@@ -20,7 +20,8 @@ Module Program
             Return 0
         End If
 
-        ' Each command name, with the ids that follow it as the selection it runs on.
+        ' Each command name, with the ids that follow it as the selection it runs on; without ids it
+        ' runs on the selection that the previous command left.
         Dim steps As New List(Of (name As String, ids As List(Of ElementId)))
         For Each a In args
             Dim id As Integer
@@ -47,7 +48,7 @@ Module Program
                                          End Sub
 
         For Each s In steps
-            uidoc.Selection.SetElementIds(s.ids)
+            If s.ids.Count > 0 Then uidoc.Selection.SetElementIds(s.ids)
             Dim command = DirectCast(addin.CreateInstance("GarveDex." & s.name), IExternalCommand)
             Dim message As String = ""
             Dim result = command.Execute(New ExternalCommandData(uiapp), message, New ElementSet())
