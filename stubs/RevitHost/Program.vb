@@ -12,9 +12,10 @@ Module Program
     Function Main(args As String()) As Integer
         Dim assemblyPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GarveDex.dll")
         Dim addin = Assembly.LoadFrom(assemblyPath)
+        Dim commandTypes = addin.GetTypes().Where(Function(x) GetType(IExternalCommand).IsAssignableFrom(x)).ToDictionary(Function(x) x.FullName)
         If args.Length = 0 Then
             Console.WriteLine("Usage: RevitHost <CommandClass> [selected element ids...] [<CommandClass> [ids...] ...]")
-            For Each t In addin.GetTypes().Where(Function(x) GetType(IExternalCommand).IsAssignableFrom(x)).OrderBy(Function(x) x.Name)
+            For Each t In commandTypes.Values.OrderBy(Function(x) x.Name)
                 Console.WriteLine("  " & t.Name)
             Next
             Return 0
@@ -22,17 +23,16 @@ Module Program
 
         ' Each command name, with the ids that follow it as the selection it runs on; without ids it
         ' runs on the selection that the previous command left.
-        Dim steps As New List(Of (name As String, ids As List(Of ElementId)))
+        Dim steps As New List(Of (type As Type, ids As List(Of ElementId)))
         For Each a In args
             Dim id As Integer
-            Dim commandType = addin.GetType("GarveDex." & a)
             If Integer.TryParse(a, id) AndAlso steps.Count > 0 Then
                 steps.Last().ids.Add(New ElementId(id))
-            ElseIf commandType Is Nothing OrElse Not GetType(IExternalCommand).IsAssignableFrom(commandType) Then
+            ElseIf Not commandTypes.ContainsKey("GarveDex." & a) Then
                 Console.Error.WriteLine($"No command class GarveDex.{a} in {assemblyPath}.")
                 Return 2
             Else
-                steps.Add((a, New List(Of ElementId)))
+                steps.Add((commandTypes("GarveDex." & a), New List(Of ElementId)))
             End If
         Next
 
@@ -49,7 +49,7 @@ Module Program
 
         For Each s In steps
             If s.ids.Count > 0 Then uidoc.Selection.SetElementIds(s.ids)
-            Dim command = DirectCast(addin.CreateInstance("GarveDex." & s.name), IExternalCommand)
+            Dim command = DirectCast(Activator.CreateInstance(s.type), IExternalCommand)
             Dim message As String = ""
             Dim result = command.Execute(New ExternalCommandData(uiapp), message, New ElementSet())
             If WinForms.Application.OpenForms.Count > 0 Then
