@@ -31,8 +31,8 @@ Public Class CmdGridIntersection
             End If
         End If
 
-        ' A plan view is required because markers are placed at its sketch plane height and
-        ' detail curves belong to one view.
+        ' A plan view is required because markers are placed at its sketch plane height (its
+        ' level's when it has no sketch plane) and detail curves belong to one view.
         If Not (TypeOf activeView Is ViewPlan) Then
             TaskDialog.Show(rm.GetString("Msg_GridMark_Title"), rm.GetString("Msg_GridMark_RequirePlan"))
             Return Result.Cancelled
@@ -105,7 +105,7 @@ Public Class CmdGridIntersection
 
             For Each data As (xyz As XYZ, name As String) In intersectData
                 ' 使用 SketchPlane 的高度
-                Dim refZ As Double = activeView.SketchPlane.GetPlane().Origin.Z
+                Dim refZ As Double = If(activeView.SketchPlane?.GetPlane().Origin.Z, If(activeView.GenLevel?.Elevation, 0))
                 Dim markerOrigin As New XYZ(data.xyz.X, data.xyz.Y, refZ)
 
                 ' 畫圓形標記幾何線 (半徑 1000 公厘)

@@ -158,7 +158,7 @@ Public Class CmdIsolate3D
 
             ' Saved as "minX,minY,minZ|maxX,maxY,maxZ"; ToggleSectionBox parses this exact layout
             ' to restore the box.
-            My.Settings.BoundingBox = $"{bb.Min.X},{bb.Min.Y},{bb.Min.Z}|{bb.Max.X},{bb.Max.Y},{bb.Max.Z}"
+            My.Settings.BoundingBox = FormattableString.Invariant($"{bb.Min.X},{bb.Min.Y},{bb.Min.Z}|{bb.Max.X},{bb.Max.Y},{bb.Max.Z}")
             My.Settings.Save()
 
             ' Detail level and display style are set only when no template controls the view.
@@ -200,18 +200,19 @@ Public Class CmdIsolate3D
             If currentView.IsSectionBoxActive Then
                 Dim currentView_Bounding As BoundingBoxXYZ = currentView.GetSectionBox()
 
-                My.Settings.BoundingBox = $"{currentView_Bounding.Min.X},{currentView_Bounding.Min.Y},{currentView_Bounding.Min.Z}|{currentView_Bounding.Max.X},{currentView_Bounding.Max.Y},{currentView_Bounding.Max.Z}"
+                My.Settings.BoundingBox = FormattableString.Invariant($"{currentView_Bounding.Min.X},{currentView_Bounding.Min.Y},{currentView_Bounding.Min.Z}|{currentView_Bounding.Max.X},{currentView_Bounding.Max.Y},{currentView_Bounding.Max.Z}")
                 My.Settings.Save()
                 currentView.IsSectionBoxActive = False
             Else
-                ' Expects two groups of three numbers, split by "|" and ",".
+                ' Expects two groups of three numbers, split by "|" and ",", with "." as the
+                ' decimal point whatever the culture.
                 Dim parts = My.Settings.BoundingBox.Split("|"c)
                 Dim minParts = parts(0).Split(","c)
                 Dim maxParts = parts(1).Split(","c)
 
                 Dim bb As New BoundingBoxXYZ()
-                bb.Min = New XYZ(CDbl(minParts(0)), CDbl(minParts(1)), CDbl(minParts(2)))
-                bb.Max = New XYZ(CDbl(maxParts(0)), CDbl(maxParts(1)), CDbl(maxParts(2)))
+                bb.Min = New XYZ(Val(minParts(0)), Val(minParts(1)), Val(minParts(2)))
+                bb.Max = New XYZ(Val(maxParts(0)), Val(maxParts(1)), Val(maxParts(2)))
                 currentView.SetSectionBox(bb)
                 currentView.IsSectionBoxActive = True
             End If
@@ -223,7 +224,7 @@ Public Class CmdIsolate3D
 
     ''' <summary>
     ''' An existing view with this name is returned unchanged; the template is applied only to a new
-    ''' view.
+    ''' view, and only when it is a valid template for a 3D view.
     ''' </summary>
     Private Function GetOrCreate3DView( _
             ByVal doc As Document, _
@@ -244,7 +245,7 @@ Public Class CmdIsolate3D
         Dim newView As View3D = View3D.CreateIsometric(doc, vft.Id)
         newView.Name = viewName
 
-        If templateId IsNot Nothing AndAlso templateId <> ElementId.InvalidElementId Then
+        If templateId IsNot Nothing AndAlso templateId <> ElementId.InvalidElementId AndAlso newView.IsValidViewTemplate(templateId) Then
             newView.ViewTemplateId = templateId
         End If
 

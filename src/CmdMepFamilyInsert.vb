@@ -80,10 +80,10 @@ Public Class CmdMepFamilyInsert
                         Dim viewLevel As Level = doc.ActiveView.GenLevel
                         ' An instance is placed only when the active view has a level.
                         If viewLevel IsNot Nothing Then instance = doc.Create.NewFamilyInstance(insertPoint, symbol, viewLevel, StructuralType.NonStructural)
-                        ' X and Y offsets are also entered in millimetres and turned into feet.
-                        ' They are applied after placement.
-                        ElementTransformUtils.MoveElement(doc, instance.Id, New XYZ(offsetX / 304.8, offsetY / 304.8, 0))
                         If instance IsNot Nothing Then
+                            ' X and Y offsets are also entered in millimetres and turned into feet.
+                            ' They are applied after placement.
+                            ElementTransformUtils.MoveElement(doc, instance.Id, New XYZ(offsetX / 304.8, offsetY / 304.8, 0))
                             ' 依圖塊角度旋轉
                             If block.Rotation <> 0 Then
                                 ' The vertical axis passes through the block origin, not the moved

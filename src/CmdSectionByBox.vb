@@ -180,6 +180,8 @@ Public Class CmdSectionByBox
             UsageTracker.TrackFeature("框選剖面", Environment.UserName)
         Catch ex As Exception
             UsageTracker.TrackError("框選剖面", ex, Environment.UserName)
+            message = ex.Message
+            Return Result.Failed
         End Try
         Return Result.Succeeded
 

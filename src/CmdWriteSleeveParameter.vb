@@ -256,15 +256,15 @@ Public Class CmdWriteSleeveParameter
     End Function
 
     ''' <summary>
-    ''' Only the two stored corners are transformed. The per-axis Min/Max keeps Min below Max even
-    ''' when the transform flips an axis.
+    ''' All eight corners are transformed, so a rotated link gives the box that holds them all. The
+    ''' per-axis Min/Max keeps Min below Max even when the transform flips an axis.
     ''' </summary>
     Private Shared Function TransformBBox(src As BoundingBoxXYZ, tf As Transform) As BoundingBoxXYZ
-        Dim p1 As XYZ = tf.OfPoint(src.Min)
-        Dim p2 As XYZ = tf.OfPoint(src.Max)
+        Dim pts As List(Of XYZ) = (From x In {src.Min.X, src.Max.X} From y In {src.Min.Y, src.Max.Y} From z In {src.Min.Z, src.Max.Z}
+                                   Select tf.OfPoint(New XYZ(x, y, z))).ToList()
 
-        Dim minPt As New XYZ(Math.Min(p1.X, p2.X), Math.Min(p1.Y, p2.Y), Math.Min(p1.Z, p2.Z))
-        Dim maxPt As New XYZ(Math.Max(p1.X, p2.X), Math.Max(p1.Y, p2.Y), Math.Max(p1.Z, p2.Z))
+        Dim minPt As New XYZ(pts.Min(Function(p) p.X), pts.Min(Function(p) p.Y), pts.Min(Function(p) p.Z))
+        Dim maxPt As New XYZ(pts.Max(Function(p) p.X), pts.Max(Function(p) p.Y), pts.Max(Function(p) p.Z))
 
         Dim bb As New BoundingBoxXYZ()
         bb.Min = minPt

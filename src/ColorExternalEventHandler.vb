@@ -136,9 +136,10 @@ Public Class ColorExternalEventHandler
     Private Function GetAllApplicableViews(doc As Document) As IList(Of View)
         Return (New FilteredElementCollector(doc).OfClass(GetType(View)).Cast(Of View)()).Where(
             Function(v)
-                ' Templates, schedules and browser views are excluded; every other view type is
-                ' kept, including views not currently open.
-                Return Not v.IsTemplate AndAlso
+                ' Templates, schedules, browser views and views that take no graphics overrides
+                ' (legends, internal views) are excluded; every other view is kept, including
+                ' views not currently open.
+                Return Not v.IsTemplate AndAlso v.AreGraphicsOverridesAllowed() AndAlso
                        v.ViewType <> ViewType.Schedule AndAlso
                        v.ViewType <> ViewType.ProjectBrowser AndAlso
                        v.ViewType <> ViewType.SystemBrowser

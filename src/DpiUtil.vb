@@ -65,7 +65,8 @@ Friend Shared Sub ScaleFormAll(form As Form, scale As Single)
     ' At a scale of 1.0 nothing would change, so it exits early.
     If scale = 1.0 Then Exit Sub
 
-    form.Scale(New SizeF(scale, scale))
+    ' Only the form's own size is scaled here; the loop below scales every child once.
+    form.ClientSize = ScaleSize(form.ClientSize, scale)
     For Each ctrl As Control In form.Controls
         ScaleControlAll(ctrl, scale)
     Next
@@ -83,7 +84,9 @@ Friend Shared Sub ScaleControlAll(ctrl As Control, scale As Single)
     ctrl.Height = CInt(ctrl.Height * scale)
 
     ' Font
-    If ctrl.Font IsNot Nothing Then
+    ' A font inherited from a parent control, which is scaled first, is already scaled; the form's
+    ' own font is not scaled, so its children scale theirs.
+    If ctrl.Font IsNot Nothing AndAlso (ctrl.Parent Is Nothing OrElse TypeOf ctrl.Parent Is Form OrElse ctrl.Font IsNot ctrl.Parent.Font) Then
         ' Font size is multiplied too, so 11 pt at 1.5 becomes 16.5 pt.
         ctrl.Font = New Font(ctrl.Font.FontFamily, ctrl.Font.Size * scale, ctrl.Font.Style)
     End If

@@ -51,6 +51,7 @@ Public Class FrmElementColor
         ' model.
         Me.TopMost = True
         Me.DoubleBuffered = True
+        Me.StartPosition = FormStartPosition.Manual
         Me.Location = New Point(200 * scaleFactor, 200 * scaleFactor)
 
         ' Initialize controls first before accessing them

@@ -100,14 +100,15 @@ Public Class FrmMepInsertFamily
     End Property
 
     ''' <summary>
-    ''' Returns an empty string when no host option is checked.
+    ''' Returns an empty string when no host option is checked, or when the form has no host
+    ''' options.
     ''' </summary>
     Public ReadOnly Property HostMode As String
         Get
-            If rdoNonHost.Checked Then Return "NonHost"
-            If rdoHostFace.Checked Then Return "HostFace"
-            If rdoHostLevel.Checked Then Return "HostLevel"
-            If rdoHostRef.Checked Then Return "HostRef"
+            If rdoNonHost?.Checked Then Return "NonHost"
+            If rdoHostFace?.Checked Then Return "HostFace"
+            If rdoHostLevel?.Checked Then Return "HostLevel"
+            If rdoHostRef?.Checked Then Return "HostRef"
             Return ""
         End Get
     End Property
@@ -348,7 +349,7 @@ Public Class FrmMepInsertFamily
             .BackColor = Color.FromArgb(43, 98, 255),
             .ForeColor = Color.White,
             .FlatStyle = FlatStyle.Flat,
-            .Location = New Point(Me.ClientSize.Width - 180, Me.ClientSize.Height - 70),
+            .Location = New Point(Me.ClientSize.Width - 180 * dpiScale, Me.ClientSize.Height - 70 * dpiScale),
             .Size = New Size(140 * dpiScale, 44 * dpiScale),
             .Font = New Font("Segoe UI Semibold", 14)
         }
@@ -483,7 +484,7 @@ Public Class FrmMepInsertFamily
 
     Public ReadOnly Property SelectedHostReference As Object
         Get
-            If cmbHostRefOrLevel.SelectedIndex < 0 Then Return Nothing
+            If cmbHostRefOrLevel Is Nothing OrElse cmbHostRefOrLevel.SelectedIndex < 0 Then Return Nothing
             ' The combo items are expected to be HostRefComboItem; any other item type makes this
             ' cast throw.
             Dim item As HostRefComboItem = CType(cmbHostRefOrLevel.SelectedItem, HostRefComboItem)

@@ -15,6 +15,7 @@ Public Class FrmPipeBend
     Private _externalEvent As ExternalEvent
     Private _handler As PipeBendHandler
     Private _pipes As List(Of MEPCurve)
+    Private _pickEvent As ExternalEvent
 
     Public Sub New(uiApp As UIApplication, extEvt As ExternalEvent, handler As PipeBendHandler)
         _uiApp = uiApp
@@ -133,7 +134,9 @@ Public Class FrmPipeBend
         }
 
         ' 事件綁定
-        AddHandler btnSelectPipes.Click, AddressOf OnSelectPipes
+        ' Picking needs the host's API context, so the button raises an event whose handler picks.
+        _pickEvent = ExternalEvent.Create(New PickHandler(Me))
+        AddHandler btnSelectPipes.Click, Sub(s, e) _pickEvent.Raise()
         AddHandler btnApply.Click, AddressOf OnApply
         AddHandler btnClose.Click, Sub(s, e)
                                        Me.Close()
@@ -174,8 +177,8 @@ Public Class FrmPipeBend
     Private Sub OnSelectPipes(sender As Object, e As EventArgs)
         Try
             Dim uiDoc = _uiApp.ActiveUIDocument
-            ' PickObjects throws when the user presses Esc. On any exception, _pipes is not
-            ' reassigned, so the earlier selection stays in effect for Apply.
+            ' PickObjects throws OperationCanceledException when the user presses Esc; _pipes is
+            ' then not reassigned, so the earlier selection stays in effect for Apply.
             Dim refs = uiDoc.Selection.PickObjects(ObjectType.Element,
                                                    New PipeSelectionFilter(),
                                                    "請多選要調整的管路")
@@ -185,8 +188,13 @@ Public Class FrmPipeBend
                         .OfType(Of MEPCurve)().ToList()
             lblStatus.Text = $"已選取 {_pipes.Count} 條管路"
             lblStatus.ForeColor = System.Drawing.Color.FromArgb(30, 90, 180)
-        Catch ex As Exception
+        Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
             lblStatus.Text = "選取取消"
+            lblStatus.ForeColor = System.Drawing.Color.FromArgb(180, 90, 30)
+        Catch ex As Exception
+            ' Any other failure drops the earlier selection, so Apply cannot run on stale pipes.
+            _pipes = Nothing
+            lblStatus.Text = ex.Message
             lblStatus.ForeColor = System.Drawing.Color.FromArgb(180, 90, 30)
         End Try
     End Sub
@@ -201,10 +209,12 @@ Public Class FrmPipeBend
         End If
 
         Dim offset_mm As Double, angle As Double
-        ' Unparsable input silently becomes 0 instead of showing an error. TryParse uses the
-        ' current culture, so the decimal separator depends on system settings.
-        If Not Double.TryParse(txtOffset.Text, offset_mm) Then offset_mm = 0
-        If Not Double.TryParse(txtAngle.Text, angle) Then angle = 0
+        ' Unparsable input shows a prompt and queues nothing. TryParse uses the current culture,
+        ' so the decimal separator depends on system settings.
+        If Not Double.TryParse(txtOffset.Text, offset_mm) OrElse Not Double.TryParse(txtAngle.Text, angle) Then
+            MessageBox.Show("請輸入有效的 Offset 與角度", "操作提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
 
         ' These fields must all be set before Raise, because the handler reads them only when
         ' Revit later executes it.
@@ -223,6 +233,25 @@ Public Class FrmPipeBend
         lblStatus.Text = $"已套用高程與彎頭：{Now:HH:mm:ss}"
         lblStatus.ForeColor = System.Drawing.Color.FromArgb(30, 90, 180)
     End Sub
+
+    ' Runs the pick when the host raises the event, inside its API context.
+    Private Class PickHandler
+        Implements IExternalEventHandler
+
+        Private ReadOnly _form As FrmPipeBend
+
+        Public Sub New(form As FrmPipeBend)
+            _form = form
+        End Sub
+
+        Public Sub Execute(app As UIApplication) Implements IExternalEventHandler.Execute
+            _form.OnSelectPipes(_form, EventArgs.Empty)
+        End Sub
+
+        Public Function GetName() As String Implements IExternalEventHandler.GetName
+            Return "選取管路"
+        End Function
+    End Class
 
     ' Revit 管件篩選器
     Private Class PipeSelectionFilter

@@ -17,7 +17,8 @@ Public Class PipeBendHandler
     Public Property Angle As Double
 
     Public Sub Execute(app As UIApplication) Implements IExternalEventHandler.Execute
-        If Document Is Nothing OrElse Pipes Is Nothing OrElse Pipes.Count = 0 Then Exit Sub
+        ' An offset of 0 asks for no bend, so the couplings are left in place.
+        If Document Is Nothing OrElse Pipes Is Nothing OrElse Pipes.Count = 0 OrElse Offset = 0 Then Exit Sub
 
         ' 1. 記錄原始高度
         Dim pipeZMap As New Dictionary(Of ElementId, List(Of Double))()
@@ -130,7 +131,8 @@ Public Class PipeBendHandler
     End Sub
 
     Private Function RetreatPipeEnd(pipe As MEPCurve, conn As Connector, retreatFt As Double) As XYZ
-        Dim newEnd = New XYZ()
+        ' Without a retreat the end stays at the connector.
+        Dim newEnd = conn.Origin
         Dim locCurve As LocationCurve = TryCast(pipe.Location, LocationCurve)
         If locCurve Is Nothing OrElse retreatFt = 0R Then Return newEnd
         Dim ln As Line = TryCast(locCurve.Curve, Line)

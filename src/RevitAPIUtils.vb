@@ -22,8 +22,8 @@ Public Module RevitAPIUtils
             ' be dropped inside the With block. The same holds for OfCategory below.
             .OfClass(GetType(CADLinkType))
             For Each linkType As CADLinkType In .Cast(Of CADLinkType)()
-                Dim modelPath = linkType.GetExternalFileReference()?.GetPath()
-                ' Types without an external file reference are skipped.
+                Dim modelPath = If(linkType.IsExternalFileReference(), linkType.GetExternalFileReference().GetPath(), Nothing)
+                ' Types without an external file reference (imported drawings) are skipped.
                 If modelPath Is Nothing Then Continue For
 
                 ' 使用ModelPathUtils將路徑轉換為可顯示路徑並獲取檔名
@@ -54,7 +54,7 @@ Public Module RevitAPIUtils
                 Dim linkType = TryCast(doc.GetElement(cadImport.GetTypeId()), CADLinkType)
                 If linkType Is Nothing Then Continue For
 
-                Dim modelPath = linkType.GetExternalFileReference()?.GetPath()
+                Dim modelPath = If(linkType.IsExternalFileReference(), linkType.GetExternalFileReference().GetPath(), Nothing)
                 If modelPath Is Nothing Then Continue For
 
                 ' 使用ModelPathUtils將路徑轉換為可顯示路徑並獲取檔名
@@ -139,7 +139,7 @@ Public Module RevitAPIUtils
                 Dim linkType = TryCast(doc.GetElement(cadImport.GetTypeId()), CADLinkType)
                 If linkType Is Nothing Then Continue For
 
-                Dim modelPath = linkType.GetExternalFileReference()?.GetPath()
+                Dim modelPath = If(linkType.IsExternalFileReference(), linkType.GetExternalFileReference().GetPath(), Nothing)
                 If modelPath Is Nothing Then Continue For
 
                 ' 使用ModelPathUtils將路徑轉換為可顯示路徑並獲取檔名
@@ -184,10 +184,9 @@ Public Module RevitAPIUtils
                 Dim origin = blockTransform.Origin ' 獲取轉換矩陣的原點
                 Dim xDirection = blockTransform.BasisX.Normalize()   ' 獲取轉換矩陣的X軸方向 (實際上是一個單位向量)
                 Dim initialXDirection = XYZ.BasisX ' 定義初始方向：單位的X軸 (1, 0, 0)
-                ' AngleTo gives an unsigned angle from 0 to π, so turns of equal size in
-                ' either direction read the same. A block whose X axis points to (0, -1, 0)
-                ' gets π/2, just like one pointing to (0, 1, 0).
-                Dim angleToBasisX = initialXDirection.AngleTo(xDirection)   ' 計算從初始方向 (BasisX) 到當前方向 (xDirection) 的夾角 (弧度)
+                ' AngleOnPlaneTo measures counter-clockwise about Z, from 0 to 2π, so a block
+                ' whose X axis points to (0, -1, 0) gets 3π/2 and one pointing to (0, 1, 0) π/2.
+                Dim angleToBasisX = initialXDirection.AngleOnPlaneTo(xDirection, XYZ.BasisZ)   ' 計算從初始方向 (BasisX) 到當前方向 (xDirection) 的夾角 (弧度)
                 info.Rotation = angleToBasisX
                 ' Z is dropped, so the origin is projected onto Z = 0.
                 info.Origin = New XYZ(origin.X, origin.Y, 0)
@@ -215,7 +214,7 @@ Public Module RevitAPIUtils
                 Dim linkType = TryCast(doc.GetElement(cadImport.GetTypeId()), CADLinkType)
                 If linkType Is Nothing Then Continue For
 
-                Dim modelPath = linkType.GetExternalFileReference()?.GetPath()
+                Dim modelPath = If(linkType.IsExternalFileReference(), linkType.GetExternalFileReference().GetPath(), Nothing)
                 If modelPath Is Nothing Then Continue For
 
                 ' 使用ModelPathUtils將路徑轉換為可顯示路徑並獲取檔名
@@ -234,6 +233,7 @@ Public Module RevitAPIUtils
         If geomElem Is Nothing Then Return lineList
         For Each geomObj As GeometryObject In geomElem
             Dim instance = TryCast(geomObj, GeometryInstance)
+            If instance Is Nothing Then Continue For
             ' SymbolGeometry is in the link's own coordinates, so these lines are not moved by
             ' the instance Transform.
             For Each geometryObj In instance.SymbolGeometry
@@ -265,9 +265,8 @@ Public Module RevitAPIUtils
         
         ' 如果指定了CAD名稱，則只查找該CAD
         If cadName IsNot Nothing Then
-            ' Contains is a case-sensitive substring test, so "A.dwg" also selects "AA.dwg",
-            ' and their layers are merged into one list.
-            cadImports = cadImports.Where(Function(x) x.Name.Contains(cadName))
+            ' Only a drawing of exactly this name (case-sensitive) is selected.
+            cadImports = cadImports.Where(Function(x) x.Name = cadName)
         End If
         
         ' 遍歷所有符合條件的CAD實例
@@ -392,7 +391,7 @@ Public Module RevitAPIUtils
                     If linkType IsNot Nothing Then
                         ' If the reference or its path throws, Path gets the placeholder text
                         ' below. If the type is not a CADLinkType, Path stays Nothing.
-                        info.Path = linkType.GetExternalFileReference().GetAbsolutePath().ToString()
+                        info.Path = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkType.GetExternalFileReference().GetAbsolutePath())
                     End If
                 Catch
                     ' 忽略路徑獲取錯誤
@@ -401,8 +400,7 @@ Public Module RevitAPIUtils
                 
                 ' 獲取圖層名稱（只有鏈接的CAD才有圖層信息）
                 If importInst.IsLinked Then
-                    ' Passing the instance name goes through the substring filter, so layers
-                    ' of other drawings whose names contain this one are included too.
+                    ' Passing the instance name selects drawings of this exact name.
                     ' LayerNames is never Nothing, because imported drawings keep the empty
                     ' list set above.
                     info.LayerNames = GetCadLayerNames(doc, importInst.Name)
@@ -532,7 +530,7 @@ Public Module RevitAPIUtils
         ' excluded. The query is deferred: the collector runs each time the result is
         ' enumerated, so doc must still be open then.
         Dim fittingTypes = From c As FamilySymbol In (New FilteredElementCollector(doc).WhereElementIsElementType().OfCategory(BuiltInCategory.OST_PipeFitting).OfClass(GetType(FamilySymbol)))
-                           Where c.Family.LookupParameter(WhereClause.ToString)?.AsInteger = partType
+                           Where c.Family.Parameter(WhereClause)?.AsInteger = partType
                            Select c
         Return fittingTypes
     End Function
@@ -775,7 +773,7 @@ Public Module RevitAPIUtils
     End Function
 
     ''' <summary>
-    ''' Result of GetCadBlocksByName: Rotation is in radians from 0 to π, and Origin always has
+    ''' Result of GetCadBlocksByName: Rotation is in radians from 0 to 2π, and Origin always has
     ''' Z = 0.
     ''' </summary>
     Public Class BlockInfo

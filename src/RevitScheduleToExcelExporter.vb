@@ -33,8 +33,9 @@ Public Class RevitScheduleToExcelExporter
         ' 檢查是否有相同的sheetName，若有則重新命名
         Dim newName As String = sheetName '開始新工作表的名稱設定
         Dim i As Integer = 1
-        While 工作簿.Worksheets.Any(Function(wsCheck) wsCheck.Name = newName) 'i則是判斷新工作表的名稱是否已存在過。如存在過則重新設定
-            newName = $"{sheetName}_{i}"
+        ' Sheet names clash whatever their case, and the suffixed name is cut to Excel's 31 characters.
+        While 工作簿.Worksheets.Any(Function(wsCheck) String.Equals(wsCheck.Name, newName, StringComparison.OrdinalIgnoreCase)) 'i則是判斷新工作表的名稱是否已存在過。如存在過則重新設定
+            newName = $"{sheetName.Substring(0, Math.Min(sheetName.Length, 31 - $"_{i}".Length))}_{i}"
             i += 1
         End While
         Dim excelSheet As IXLWorksheet = 工作簿.Worksheets.Add(newName)

@@ -15,6 +15,7 @@ Public Class ElementColorTests
         doc.AddElement(New ViewPlan With {.Name = "2F"})
         doc.AddElement(New ViewPlan With {.Name = "樣板", .IsTemplate = True})
         doc.AddElement(New ViewSchedule With {.Name = "明細表"})
+        doc.AddElement(New Autodesk.Revit.DB.View With {.Name = "圖例", .ViewType = ViewType.Legend})
         Dim app = NewApp(doc)
         app.ActiveUIDocument.Selection.SetElementIds({New ElementId(1000), New ElementId(1001)})
         Return app
@@ -63,7 +64,7 @@ Public Class ElementColorTests
         RunEvents(app)
         Dim v = Views(app)
         Assert.All({"1F", "2F"}, Sub(name) Assert.NotNull(v(name).GetCategoryOverrides(Walls.Id).SurfaceForegroundPatternColor))
-        Assert.All({"樣板", "明細表"}, Sub(name) Assert.Null(v(name).GetCategoryOverrides(Walls.Id).SurfaceForegroundPatternColor))
+        Assert.All({"樣板", "明細表", "圖例"}, Sub(name) Assert.Null(v(name).GetCategoryOverrides(Walls.Id).SurfaceForegroundPatternColor))
 
         Field(Of Button)(form, "btnReset").PerformClick()
         RunEvents(app)

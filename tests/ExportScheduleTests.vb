@@ -43,12 +43,18 @@ Public Class ExportScheduleTests
     Public Sub Writes_each_schedule_with_enough_rows_to_its_own_sheet()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".xlsx")
         Answer(file)
-        Dim run = Host.Run(New CmdExportSchedule(), NewApp(ExportDoc()))
+        Dim doc = ExportDoc()
+        ' Names of 30 characters, and names that differ only in case, clash too.
+        Dim thirty = New String("x"c, 30)
+        For Each name In {thirty, thirty, "Pipes", "PIPES"}
+            Schedule(doc, name, 3)
+        Next
+        Dim run = Host.Run(New CmdExportSchedule(), NewApp(doc))
         Assert.Equal(Result.Succeeded, run.Result)
         Assert.Contains("Export Success", run.Output)
         Using book As New XLWorkbook(file)
             Dim first = LongName.Replace("/", "_").Substring(0, 29)
-            Assert.Equal({first, first & "_1"}, book.Worksheets.Select(Function(w) w.Name))
+            Assert.Equal({first, first & "_1", thirty, thirty.Substring(0, 29) & "_1", "Pipes", "PIPES_1"}, book.Worksheets.Select(Function(w) w.Name))
             Dim sheet = book.Worksheet(2)
             Assert.Equal(LongName, sheet.Cell(1, 1).GetString())
             Assert.True(sheet.Cell(1, 1).Style.Font.Bold)

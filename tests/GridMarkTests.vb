@@ -80,6 +80,17 @@ Public Class GridMarkTests
     End Sub
 
     <Fact>
+    Public Sub A_plan_without_a_sketch_plane_marks_at_its_level()
+        Dim app = GridApp(ThreeGrids)
+        Dim plan = app.ActiveUIDocument.ActiveView
+        plan.SketchPlane = Nothing
+        plan.GenLevel = New Level With {.Elevation = 4}
+        ChooseType("2.5mm")
+        Assert.Equal(Result.Succeeded, Run(New CmdGridIntersection(), app).Result)
+        Assert.Equal({"(0, 0, 4)", "(20, 0, 4)"}, InView(Of TextNote)(app).Select(Function(n) n.Coord.ToString()).OrderBy(Function(c) c))
+    End Sub
+
+    <Fact>
     Public Sub Mark_early_exits()
         Dim notPlan = GridApp(ThreeGrids)
         notPlan.ActiveUIDocument.Document.ActiveView = notPlan.ActiveUIDocument.Document.AddElement(New View3D())

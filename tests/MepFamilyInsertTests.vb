@@ -27,7 +27,7 @@ Public Class MepFamilyInsertTests
         cadLine.GraphicsStyleId = layer.Id
         placed.Add(cadLine)
         Dim cad = doc.AddElement(New ImportInstance With {.Name = "site.dwg", .IsLinked = True,
-            .GeometryData = New GeometryElement({New GeometryInstance(New GeometryElement(placed), Transform.Identity, cadType.Id)})})
+            .GeometryData = New GeometryElement({New GeometryInstance(New GeometryElement(placed), Transform.Identity, cadType.Id), cadLine})})
         cad.ChangeTypeId(cadType.Id)
         Return NewApp(doc)
     End Function
@@ -42,6 +42,8 @@ Public Class MepFamilyInsertTests
                 Assert.Equal("2700", Field(Of TextBox)(f, "txtElevation").Text)
                 Field(Of TextBox)(f, "txtElevation").Text = "3048"
                 Field(Of TextBox)(f, "txtOffsetX").Text = "304.8"
+                Assert.Equal("", f.HostMode)
+                Assert.Null(f.SelectedHostReference)
                 Field(Of Button)(f, "btnExecute").PerformClick()
             End Sub)
     End Sub
@@ -52,22 +54,22 @@ Public Class MepFamilyInsertTests
 
     <Fact>
     Public Sub Places_the_type_at_every_block_of_the_name_offset_and_turned()
-        Dim app = MepApp({("FCU", 5, 5, 0), ("VAV", 20, 20, 0), ("FCU", 10, 5, Math.PI / 2)})
+        Dim app = MepApp({("FCU", 5, 5, 0), ("VAV", 20, 20, 0), ("FCU", 10, 5, Math.PI / 2), ("FCU", 15, 5, -Math.PI / 2)})
         Fill("FCU", BuiltInCategory.OST_MechanicalEquipment, "FCU-02")
         Dim run = Host.Run(New CmdMepFamilyInsert(), app)
         Assert.Equal(Result.Succeeded, run.Result)
-        Assert.Contains("成功插入 2 個族群。", run.Output)
+        Assert.Contains("成功插入 3 個族群。", run.Output)
         Dim made = Placed(app)
         Assert.All(made, Sub(fi) Assert.Equal("FCU-02", fi.Symbol.Name))
         Assert.True(made(0).Symbol.IsActive)
         Assert.All(made, Sub(fi) Assert.Equal(app.ActiveUIDocument.ActiveView.GenLevel.Id, fi.LevelId))
         Dim points = made.Select(Function(fi) DirectCast(fi.Location, LocationPoint)).ToList()
-        Assert.Equal({"(6, 5, 10)", "(10, 6, 10)"}, points.Select(Function(p) p.Point.ToString()))
-        Assert.Equal({0.0, Math.PI / 2}, points.Select(Function(p) p.Rotation))
+        Assert.Equal({"(6, 5, 10)", "(10, 6, 10)", "(15, 4, 10)"}, points.Select(Function(p) p.Point.ToString()))
+        Assert.Equal({0.0, Math.PI / 2, 3 * Math.PI / 2}.Select(Function(a) Math.Round(a, 9)), points.Select(Function(p) Math.Round(p.Rotation, 9)))
     End Sub
 
     <Fact>
-    Public Sub Cancels_without_a_block_or_a_family_type()
+    Public Sub Cancels_without_a_block_or_a_family_type_and_places_nothing_on_a_plan_without_a_level()
         Dim noBlocks = MepApp({})
         OnForm(Of FrmMepInsertFamily)(Sub(f) Field(Of Button)(f, "btnExecute").PerformClick())
         Dim run = Host.Run(New CmdMepFamilyInsert(), noBlocks)
@@ -80,6 +82,13 @@ Public Class MepFamilyInsertTests
         Assert.Equal(Result.Cancelled, run.Result)
         Assert.Contains("找不到對應的族群類型", run.Output)
         Assert.Empty(Placed(noType))
+
+        Dim noLevel = MepApp({("FCU", 5, 5, 0)})
+        noLevel.ActiveUIDocument.ActiveView.GenLevel = Nothing
+        Fill("FCU", BuiltInCategory.OST_MechanicalEquipment, "FCU-01")
+        run = Host.Run(New CmdMepFamilyInsert(), noLevel)
+        Assert.Contains("成功插入 0 個族群。", run.Output)
+        Assert.Empty(Placed(noLevel))
     End Sub
 
     <Fact>
@@ -91,10 +100,11 @@ Public Class MepFamilyInsertTests
         Dim other = doc.AddElement(New GraphicsStyle With {.Name = "A-WALL", .GraphicsStyleCategory = New Category("A-WALL")})
         Dim wallLine = Line.CreateBound(XYZ.Zero, New XYZ(1, 0, 0))
         wallLine.GraphicsStyleId = other.Id
-        doc.AddElement(New ImportInstance With {.Name = "imported.dwg", .GeometryData = New GeometryElement({wallLine})})
+        doc.AddElement(New ImportInstance With {.Name = "imported.dwg", .GeometryData = New GeometryElement({wallLine})}).ChangeTypeId(doc.AddElement(New CADLinkType()).Id)
+        Assert.Equal({"site.dwg"}, RevitAPIUtils.GetCadFileNames(doc))
         Assert.Equal({"M-EQPM"}, RevitAPIUtils.GetCadLayerNames(doc))
         Dim info = RevitAPIUtils.GetCadInfo(doc)
-        Assert.Equal({"/cad/site.dwg", Nothing}, info.Select(Function(i) i.Path))
+        Assert.Equal({"/cad/site.dwg", "無法獲取路徑"}, info.Select(Function(i) i.Path))
         Assert.Equal({1, 0}, info.Select(Function(i) i.LayerNames.Count))
     End Sub
 

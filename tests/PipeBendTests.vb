@@ -33,6 +33,12 @@ Public Class PipeBendTests
         Return Application.OpenForms.OfType(Of FrmPipeBend)().Last()
     End Function
 
+    ''' <summary>Clicks the select button, then answers the pick when the host runs the raised event.</summary>
+    Private Shared Sub Pick(app As UIApplication, form As FrmPipeBend, ids As String)
+        Answering("", Sub() Field(Of Button)(form, "btnSelectPipes").PerformClick())
+        Answering(ids, Sub() ExternalEvent.RunPending(app))
+    End Sub
+
     Private Shared Function Ends(p As MEPCurve) As String
         Dim c = DirectCast(p.Location, LocationCurve).Curve
         Return $"{c.GetEndPoint(0)} {c.GetEndPoint(1)}"
@@ -42,9 +48,10 @@ Public Class PipeBendTests
     Public Sub Replaces_the_coupling_by_a_raised_bend_with_two_elbows()
         Dim app = PipeApp()
         Dim doc = app.ActiveUIDocument.Document
+        Assert.Equal({"Coupling"}, RevitAPIUtils.GetFittingTypesOfPartType(doc, 13).Select(Function(s) s.Name))
         Dim form = Window(app)
         Assert.True(form.TopMost)
-        Answering("1004, 1006", Sub() Field(Of Button)(form, "btnSelectPipes").PerformClick())
+        Pick(app, form, "1004, 1006")
         Assert.Equal("已選取 1 條管路", Field(Of Label)(form, "lblStatus").Text)
         Field(Of TextBox)(form, "txtOffset").Text = "300"
         Field(Of TextBox)(form, "txtAngle").Text = "45"
@@ -78,13 +85,36 @@ Public Class PipeBendTests
         Answering("", Sub() Field(Of Button)(form, "btnApply").PerformClick())
         Assert.Equal("請先選取管路", message)
 
-        Answering("1004,1005", Sub() Field(Of Button)(form, "btnSelectPipes").PerformClick())
-        Answering("", Sub() Field(Of Button)(form, "btnSelectPipes").PerformClick())
+        Pick(app, form, "1004,1005")
+        Assert.Equal("已選取 2 條管路", Field(Of Label)(form, "lblStatus").Text)
+        Pick(app, form, "")
         Assert.Equal("選取取消", Field(Of Label)(form, "lblStatus").Text)
         Field(Of Button)(form, "btnApply").PerformClick()
         Assert.Equal(2, CmdPipeBend.BendHandler.Pipes.Count)
         form.Close()
         ExternalEvent.RunPending(NewApp(New Document()))
+    End Sub
+
+    <Fact>
+    Public Sub Offset_zero_keeps_the_coupling_and_angle_zero_rises_straight_up()
+        Dim app = PipeApp()
+        Dim doc = app.ActiveUIDocument.Document
+        Dim form = Window(app)
+        Pick(app, form, "1004")
+        Assert.Equal("已選取 1 條管路", Field(Of Label)(form, "lblStatus").Text)
+        Field(Of TextBox)(form, "txtOffset").Text = "0"
+        Field(Of Button)(form, "btnApply").PerformClick()
+        RunEvents(app)
+        Assert.NotNull(doc.GetElement(New ElementId(1006)))
+        Assert.Equal(2, doc.Elements.OfType(Of Pipe)().Count())
+
+        Field(Of TextBox)(form, "txtOffset").Text = "300"
+        Field(Of TextBox)(form, "txtAngle").Text = "0"
+        Field(Of Button)(form, "btnApply").PerformClick()
+        RunEvents(app)
+        form.Close()
+        Dim riser = doc.Elements.OfType(Of Pipe)().Last()
+        Assert.Equal(New XYZ(10, 20, 9 + 300 / 304.8).ToString() & " " & New XYZ(10, 20, 9).ToString(), Ends(riser))
     End Sub
 
 End Class

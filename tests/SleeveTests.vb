@@ -38,6 +38,11 @@ Public Class SleeveTests
         Dim linked As New Document()
         AddFloor(linked, Box(0, 0, 8, 8.4), 0.4, 0.1, byName:=True)
         doc.AddElement(New RevitLinkInstance With {.LinkDocument = linked, .LinkTransform = Transform.CreateTranslation(New XYZ(100, 0, 0))})
+        ' The same link turned 45° about Z at x = 200: its floor covers x 192.9 to 207.1.
+        Dim turned = Transform.CreateRotation(XYZ.BasisZ, Math.PI / 4)
+        turned.Origin = New XYZ(200, 0, 0)
+        doc.AddElement(New RevitLinkInstance With {.LinkDocument = linked, .LinkTransform = turned})
+        Dim turnedSleeve = AddSleeve(doc, "圓管", "套管 B", Box(203, 5, 7, 7.9, 1))
         Dim hostSleeve = AddSleeve(doc, "套管-圓形", "100", Box(4, 4, 9, 9.8, 1))
         Dim linkSleeve = AddSleeve(doc, "圓管", "套管 A", Box(104, 4, 7, 7.9, 1))
         Dim door = AddSleeve(doc, "門", "D1", Box(4, 4, 9, 9.8, 1))
@@ -52,11 +57,12 @@ Public Class SleeveTests
         Assert.Equal(Result.Succeeded, run.Result)
         Assert.Equal("0.5 0.2", Written(hostSleeve))
         Assert.Equal("0.4 0.1", Written(linkSleeve))
+        Assert.Equal("0.4 0.1", Written(turnedSleeve))
         Assert.Equal("0.5 0.2", Written(pipe))
         Assert.Equal("0 0", Written(door))
-        Assert.Contains("共找到套管：3 個", run.Output)
-        Assert.Contains("成功寫入【樓板厚度】：3 個", run.Output)
-        Assert.Contains("成功寫入【樓板偏移】：3 個", run.Output)
+        Assert.Contains("共找到套管：4 個", run.Output)
+        Assert.Contains("成功寫入【樓板厚度】：4 個", run.Output)
+        Assert.Contains("成功寫入【樓板偏移】：4 個", run.Output)
     End Sub
 
     <Fact>

@@ -36,8 +36,12 @@ Public Class IsolateAndSectionTests
     <Fact>
     Public Sub Isolate_boxes_the_picked_area_from_the_level_to_below_the_next_one()
         Dim app = PlanApp({0, 12})
+        ' A plan template is no template for the 3D view, which then gets none.
+        Dim doc = app.ActiveUIDocument.Document
+        doc.ActiveView.ViewTemplateId = doc.AddElement(New ViewPlan With {.Name = "平面樣板", .IsTemplate = True}).Id
         Assert.Equal(Result.Succeeded, Run(New CmdIsolate3D(), app, "20 10 0 -5").Result)
         Dim view = Assert.Single(Views(Of View3D)(app))
+        Assert.Equal(ElementId.InvalidElementId, view.ViewTemplateId)
         Assert.Equal("SectionBox - " & app.Application.Username, view.Name)
         Assert.Same(view, app.ActiveUIDocument.ActiveView)
         Dim box = view.GetSectionBox()
@@ -75,20 +79,27 @@ Public Class IsolateAndSectionTests
         Dim view = Views(Of View3D)(app).Single()
         Using t As New Transaction(view.Document, "edit")
             t.Start()
-            view.SetSectionBox(New BoundingBoxXYZ With {.Min = New XYZ(1, 2, 3), .Max = New XYZ(4, 5, 6)})
+            view.SetSectionBox(New BoundingBoxXYZ With {.Min = New XYZ(1.5, 2, 3), .Max = New XYZ(4, 5, 6.25)})
             t.Commit()
         End Using
-        Run(New CmdIsolate3D(), app)
-        Assert.False(view.IsSectionBoxActive)
-        Assert.Equal("1,2,3|4,5,6", GarveDex.My.MySettings.Default.BoundingBox)
-        Using t As New Transaction(view.Document, "edit")
-            t.Start()
-            view.SetSectionBox(New BoundingBoxXYZ With {.Min = XYZ.Zero, .Max = New XYZ(9, 9, 9)})
-            t.Commit()
-        End Using
-        Assert.Equal(Result.Succeeded, Run(New CmdIsolate3D(), app).Result)
+        ' A culture with a decimal comma reads and writes the same saved box.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Run(New CmdIsolate3D(), app)
+            Assert.False(view.IsSectionBoxActive)
+            Assert.Equal("1.5,2,3|4,5,6.25", GarveDex.My.MySettings.Default.BoundingBox)
+            Using t As New Transaction(view.Document, "edit")
+                t.Start()
+                view.SetSectionBox(New BoundingBoxXYZ With {.Min = XYZ.Zero, .Max = New XYZ(9, 9, 9)})
+                t.Commit()
+            End Using
+            Assert.Equal(Result.Succeeded, Run(New CmdIsolate3D(), app).Result)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.True(view.IsSectionBoxActive)
-        Assert.Equal("(1, 2, 3) (4, 5, 6)", $"{view.GetSectionBox().Min} {view.GetSectionBox().Max}")
+        Assert.Equal("(1.5, 2, 3) (4, 5, 6.25)", $"{view.GetSectionBox().Min} {view.GetSectionBox().Max}")
     End Sub
 
     Private Shared Function Section(direction As String, Optional pick As String = "0 0 20 10") As (CommandRun, ViewSection)

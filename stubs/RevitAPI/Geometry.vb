@@ -40,10 +40,10 @@ Namespace Autodesk.Revit.DB
         Public Function CrossProduct(v As XYZ) As XYZ
             Return New XYZ(Y * v.Z - Z * v.Y, Z * v.X - X * v.Z, X * v.Y - Y * v.X)
         End Function
-        ''' <summary>The angle between the two vectors, 0 to pi.</summary>
-        Public Function AngleTo(v As XYZ) As Double
-            Dim c = Normalize().DotProduct(v.Normalize())
-            Return Math.Acos(Math.Max(-1.0, Math.Min(1.0, c)))
+        ''' <summary>The angle from this vector to v, counter-clockwise about the normal, 0 to 2 pi.</summary>
+        Public Function AngleOnPlaneTo(v As XYZ, normal As XYZ) As Double
+            Dim a = Math.Atan2(CrossProduct(v).DotProduct(normal.Normalize()), DotProduct(v))
+            Return If(a < 0, a + 2 * Math.PI, a)
         End Function
         Public Function Add(v As XYZ) As XYZ
             Return Me + v

@@ -227,18 +227,15 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Class ModelPath
-        Private ReadOnly _path As String
+        Friend ReadOnly _path As String
         Public Sub New(path As String)
             _path = path
         End Sub
-        Public Overrides Function ToString() As String
-            Return _path
-        End Function
     End Class
 
     Public Class ModelPathUtils
         Public Shared Function ConvertModelPathToUserVisiblePath(path As ModelPath) As String
-            Return path.ToString()
+            Return path._path
         End Function
     End Class
 
@@ -259,8 +256,13 @@ Namespace Autodesk.Revit.DB
 
     Public Class CADLinkType
         Inherits ElementType
+        ''' <summary>Nothing for an imported drawing's type, which refers to no file.</summary>
         Public Property FileReference As ExternalFileReference
+        Public Function IsExternalFileReference() As Boolean
+            Return FileReference IsNot Nothing
+        End Function
         Public Function GetExternalFileReference() As ExternalFileReference
+            If FileReference Is Nothing Then Throw New Exceptions.InvalidOperationException("This element does not represent an external file.")
             Return FileReference
         End Function
     End Class

@@ -15,6 +15,8 @@ Namespace Autodesk.Revit.DB
         DraftingView
         ProjectBrowser
         SystemBrowser
+        Legend
+        Internal
     End Enum
 
     Public Enum ViewFamily
@@ -99,8 +101,21 @@ Namespace Autodesk.Revit.DB
         Private ReadOnly _filterOverrides As New Dictionary(Of ElementId, OverrideGraphicSettings)
 
         Public Property ViewType As ViewType
+        Private _viewTemplateId As ElementId = ElementId.InvalidElementId
+
         Public Property IsTemplate As Boolean
-        Public Property ViewTemplateId As ElementId = ElementId.InvalidElementId
+        ''' <summary>Once the view is in a document, only a template of its own view type is accepted.</summary>
+        Public Property ViewTemplateId As ElementId
+            Get
+                Return _viewTemplateId
+            End Get
+            Set(value As ElementId)
+                If Document IsNot Nothing AndAlso value <> ElementId.InvalidElementId AndAlso Not IsValidViewTemplate(value) Then
+                    Throw New Exceptions.ArgumentException("The template is not a valid template for this view.")
+                End If
+                _viewTemplateId = value
+            End Set
+        End Property
         Public Property DetailLevel As ViewDetailLevel = ViewDetailLevel.Medium
         Public Property DisplayStyle As DisplayStyle = DisplayStyle.HLR
         Public Property SketchPlane As SketchPlane
@@ -118,15 +133,29 @@ Namespace Autodesk.Revit.DB
             Document?.RequireTransaction()
         End Sub
 
-        Public Sub SetElementOverrides(id As ElementId, settings As OverrideGraphicSettings)
+        Public Function IsValidViewTemplate(templateId As ElementId) As Boolean
+            Dim template = TryCast(Document?.GetElement(templateId), View)
+            Return template IsNot Nothing AndAlso template.IsTemplate AndAlso template.ViewType = ViewType
+        End Function
+
+        ''' <summary>Legends, internal views, schedules and browsers take no graphics overrides.</summary>
+        Public Function AreGraphicsOverridesAllowed() As Boolean
+            Return Not {ViewType.Legend, ViewType.Internal, ViewType.Schedule, ViewType.ProjectBrowser, ViewType.SystemBrowser}.Contains(ViewType)
+        End Function
+        Private Sub Overriding()
             Changing()
+            If Not AreGraphicsOverridesAllowed() Then Throw New Exceptions.InvalidOperationException("The view type does not support graphics overrides.")
+        End Sub
+
+        Public Sub SetElementOverrides(id As ElementId, settings As OverrideGraphicSettings)
+            Overriding()
             _elementOverrides(id) = settings
         End Sub
         Public Function GetElementOverrides(id As ElementId) As OverrideGraphicSettings
             Return If(_elementOverrides.ContainsKey(id), _elementOverrides(id), New OverrideGraphicSettings())
         End Function
         Public Sub SetCategoryOverrides(id As ElementId, settings As OverrideGraphicSettings)
-            Changing()
+            Overriding()
             _categoryOverrides(id) = settings
         End Sub
         Public Function GetCategoryOverrides(id As ElementId) As OverrideGraphicSettings
