@@ -127,6 +127,7 @@ Public Class FrmElementFilter
 
         tblMain.Controls.Add(gridParam, 1, 0)
         AddHandler gridParam.EditingControlShowing, AddressOf gridParam_EditingControlShowing
+        AddHandler gridParam.CellValidating, AddressOf gridParam_CellValidating
 
         Dim btnPanel As New FlowLayoutPanel With {
             .Dock = DockStyle.Fill,
@@ -306,6 +307,16 @@ Public Class FrmElementFilter
             Dim cbo = CType(e.Control, ComboBox)
             ' DropDown lets the user type a value that is not in the sampled list.
             cbo.DropDownStyle = ComboBoxStyle.DropDown
+        End If
+    End Sub
+
+    Private Sub gridParam_CellValidating(sender As Object, e As DataGridViewCellValidatingEventArgs)
+        ' A combo cell accepts only values among its items, so a typed value joins the row's items
+        ' before it is committed.
+        Dim cell = TryCast(gridParam.Rows(e.RowIndex).Cells(e.ColumnIndex), DataGridViewComboBoxCell)
+        Dim typed = TryCast(e.FormattedValue, String)
+        If e.ColumnIndex = 2 AndAlso cell IsNot Nothing AndAlso Not String.IsNullOrEmpty(typed) AndAlso Not cell.Items.Contains(typed) Then
+            cell.Items.Add(typed)
         End If
     End Sub
 

@@ -15,6 +15,20 @@ Public Class ViewCommandTests
         Assert.Equal({255, 255, 255}, {CInt(bg.Red), CInt(bg.Green), CInt(bg.Blue)})
     End Sub
 
+    <Fact>
+    Public Sub Scaling_a_form_scales_each_control_and_inherited_font_once()
+        Using form As New Form With {.ClientSize = New Drawing.Size(200, 100)}
+            Dim panel As New Panel With {.Bounds = New Drawing.Rectangle(10, 10, 100, 50), .Font = New Drawing.Font(form.Font.FontFamily, 10)}
+            Dim label As New Label With {.Bounds = New Drawing.Rectangle(4, 4, 40, 20)}
+            panel.Controls.Add(label)
+            form.Controls.Add(panel)
+            GarveDex.DpiUtil.ScaleFormAll(form, 1.5F)
+            Assert.Equal(New Drawing.Size(300, 150), form.ClientSize)
+            Assert.Equal({New Drawing.Rectangle(15, 15, 150, 75), New Drawing.Rectangle(6, 6, 60, 30)}, {panel.Bounds, label.Bounds})
+            Assert.Equal({15.0F, 15.0F}, {panel.Font.Size, label.Font.Size})
+        End Using
+    End Sub
+
 End Class
 
 Public Class IsolateAndSectionTests
