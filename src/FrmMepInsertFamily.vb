@@ -137,6 +137,7 @@ Public Class FrmMepInsertFamily
         Me.Font = New Font("Segoe UI", 11)
         Me.MaximizeBox = False
         Me.MinimizeBox = False
+        Me.StartPosition = FormStartPosition.Manual
         Me.Location = New Point(200 * dpiScale, 200 * dpiScale)
 
 
