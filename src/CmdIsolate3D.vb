@@ -253,16 +253,13 @@ Public Class CmdIsolate3D
     End Function
 
     Public Function GetViewsWithTemplate(ByVal doc As Document) As IEnumerable(Of View)
-        Dim vtParameterId As New ElementId(BuiltInParameter.VIS_GRAPHICS_VIEW_TEMPLATE) 'VIEW_TEMPLATE not work!
-        Dim _bic_VIEW_TEMPLATE As BuiltInParameter = CType(vtParameterId.IntegerValue, BuiltInParameter)
-
         Dim collector As FilteredElementCollector = New FilteredElementCollector(doc) _
            .WhereElementIsNotElementType() _
            .OfClass(GetType(View3D))
 
         Dim viewsWithTemplate As IEnumerable(Of View) = From v As View3D _
             In collector _
-            Where v.get_Parameter(_bic_VIEW_TEMPLATE) IsNot Nothing
+            Where v.get_Parameter(BuiltInParameter.VIS_GRAPHICS_VIEW_TEMPLATE) IsNot Nothing 'VIEW_TEMPLATE not work!
 
         Return viewsWithTemplate
     End Function

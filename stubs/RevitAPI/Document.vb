@@ -14,9 +14,6 @@ Namespace Autodesk.Revit.DB
         Public Sub New(id As Integer)
             IntegerValue = id
         End Sub
-        Public Sub New(bip As BuiltInParameter)
-            IntegerValue = CInt(bip)
-        End Sub
         Public Sub New(bic As BuiltInCategory)
             IntegerValue = CInt(bic)
         End Sub
