@@ -1,7 +1,6 @@
 Imports Autodesk.Revit.Attributes
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
-Imports Autodesk.Revit.UI.Selection
 Imports System.Resources
 
 <TransactionAttribute(TransactionMode.Manual)>
@@ -18,7 +17,6 @@ Public Class CmdToggleBg
         ' opened.
         Dim app As Autodesk.Revit.ApplicationServices.Application = uiapp.Application
 
-        Dim doc As Document = uidoc.Document
         Dim rm As New System.Resources.ResourceManager("GarveDex.Strings", System.Reflection.Assembly.GetExecutingAssembly())
 
         ' 驗證授權
@@ -34,8 +32,6 @@ Public Class CmdToggleBg
                 Return Result.Cancelled
             End If
         End If
-
-        Dim sel As Selection = uidoc.Selection
 
         ' Only pure white counts as white. Any other colour, including a custom one, becomes
         ' white, so two runs from a custom colour give white and then black.

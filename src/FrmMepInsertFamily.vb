@@ -115,13 +115,7 @@ Public Class FrmMepInsertFamily
 
     Public Sub New(doc As Document)
 
-        Dim RM As Resources.ResourceManager
-
-        ''''''''''B17. Khai báo biến đa ngôn ngữ - declare the names of language variables
-        RM = New Resources.ResourceManager("GarveDex.Strings", Globals.Assembly)
-
-
-        ''''''''''1. Thiết lập cơ bản + DPI scale
+        ''''''''''Thiết lập cơ bản + DPI scale
         Me.AutoScaleMode = AutoScaleMode.Dpi
         ' Every pixel constant below is multiplied by this factor and converted back to Integer; a
         ' scale of 1.5 turns the 520 x 540 form into 780 x 810.
@@ -157,7 +151,6 @@ Public Class FrmMepInsertFamily
         Dim labelY As Integer = 28
         Dim gapY As Integer = 42
         Dim comboWidth As Integer = 270
-        Dim comboHeight As Integer = 130
 
         '' ==== CadFile combo ====
         Dim lblCadFile As New Label With {

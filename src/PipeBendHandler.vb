@@ -89,7 +89,6 @@ Public Class PipeBendHandler
         Using tx As New Transaction(Document, "批量管路翻彎/補斜管")
             tx.Start()
             For Each group In couplingGroups
-                Dim fitting = group.Item1
                 Dim pipeA = group.Item2, connA = group.Item3
                 Dim pipeB = group.Item4, connB = group.Item5
 
