@@ -65,15 +65,15 @@ Public Class App
 
 
         ' --- 建立機電工具Tab ---
-        Dim tabName3 As String = rm.GetString("Tab_MEP")
+        Dim mepTabName As String = rm.GetString("Tab_MEP")
         Try
-            controlledApp.CreateRibbonTab(tabName3)
+            controlledApp.CreateRibbonTab(mepTabName)
         Catch ex As Exception
             ' Tab 已存在則略過
         End Try
 
         ' --- 建立模型工具Panel ---
-        Dim panelMain As RibbonPanel = controlledApp.CreateRibbonPanel(tabName3, "建模工具")
+        Dim panelMain As RibbonPanel = controlledApp.CreateRibbonPanel(mepTabName, "建模工具")
         AddPushButton(panelMain, "圖塊族群", "CmdMepFamilyInsert", "auto_family") ' 汎用圖塊清冊匯入
         AddPushButton(panelMain, "管路翻彎", "CmdPipeBend", "bend")  ' 管路翻彎
 

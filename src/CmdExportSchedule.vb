@@ -11,9 +11,9 @@ Imports System.Resources
     Implements IExternalCommand
 
     Public Function Execute(ByVal commandData As ExternalCommandData, ByRef message As String, ByVal elements As ElementSet) As Result Implements IExternalCommand.Execute
-        Dim uIApp As UIApplication = commandData.Application
-        Dim uIDoc As UIDocument = uIApp.ActiveUIDocument
-        Dim doc As Document = uIDoc.Document
+        Dim uiApp As UIApplication = commandData.Application
+        Dim uiDoc As UIDocument = uiApp.ActiveUIDocument
+        Dim doc As Document = uiDoc.Document
         Dim rm As New ResourceManager("GarveDex.Strings", System.Reflection.Assembly.GetExecutingAssembly())
 
         ' === 授權 gate ===

@@ -68,8 +68,8 @@ Public Class CmdGridIntersection
                 Dim pt As XYZ = GetIntersection(line1, line2)
                 If pt IsNot Nothing Then
                     ' 名稱排序，避免交叉寫出（例如 T-A-B 和 A-T-B）
-                    Dim gridsort As String() = {grid1.Name, grid2.Name}
-                    Dim namePair As String = String.Join("-", gridsort.OrderBy(Function(x) x))
+                    Dim gridNames As String() = {grid1.Name, grid2.Name}
+                    Dim namePair As String = String.Join("-", gridNames.OrderBy(Function(x) x))
                     intersectData.Add((pt, namePair))
                 End If
             Next

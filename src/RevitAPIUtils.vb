@@ -509,28 +509,26 @@ Public Module RevitAPIUtils
     ''' 取得所連接到指定連接器的元件
     ''' </summary>
     Public Function GetConnectorRef(conn As Connector) As Element
-        Dim con1 As ConnectorSet = conn.AllRefs
-        Dim ele1 As Element = Nothing
-        For Each cref As Connector In con1
+        Dim connectedElement As Element = Nothing
+        For Each cref As Connector In conn.AllRefs
             ' And evaluates every part. When several references qualify the last one wins.
             ' Nothing is returned when none qualify, and always when conn is not an End
             ' connector.
             If cref.IsConnected And conn.ConnectorType = Autodesk.Revit.DB.ConnectorType.End And conn.Owner.Id.ToString <> cref.Owner.Id.ToString Then
-                ele1 = cref.Owner
+                connectedElement = cref.Owner
             End If
         Next
-        Return ele1
+        Return connectedElement
 
     End Function
 
     Public Function GetFittingTypesOfPartType(doc As Document, partType As Integer) As IEnumerable(Of FamilySymbol)
-        Dim WhereClause As Autodesk.Revit.DB.BuiltInParameter = Autodesk.Revit.DB.BuiltInParameter.FAMILY_CONTENT_PART_TYPE
         ' AsInteger through ?. yields Nothing for a family without this parameter. Nothing =
         ' partType is then Nothing, which Where treats as false, so such families are
         ' excluded. The query is deferred: the collector runs each time the result is
         ' enumerated, so doc must still be open then.
         Dim fittingTypes = From c As FamilySymbol In (New FilteredElementCollector(doc).WhereElementIsElementType().OfCategory(BuiltInCategory.OST_PipeFitting).OfClass(GetType(FamilySymbol)))
-                           Where c.Family.Parameter(WhereClause)?.AsInteger = partType
+                           Where c.Family.Parameter(BuiltInParameter.FAMILY_CONTENT_PART_TYPE)?.AsInteger = partType
                            Select c
         Return fittingTypes
     End Function

@@ -20,11 +20,11 @@ Public Class RevitScheduleToExcelExporter
         Dim 內容Section As TableSectionData = tableData.GetSectionData(SectionType.Body)
 
         '決定總欄、總列
-        Dim 總列0 As Integer = If(標頭Section?.NumberOfRows, 0)
-        Dim 總欄0 As Integer = If(標頭Section?.NumberOfColumns, 0)
-        Dim 總列 As Integer = If(內容Section?.NumberOfRows, 0)
-        Dim 總欄 As Integer = If(內容Section?.NumberOfColumns, 0)
-        If 總列 = 0 Then Return
+        Dim 標頭總列 As Integer = If(標頭Section?.NumberOfRows, 0)
+        Dim 標頭總欄 As Integer = If(標頭Section?.NumberOfColumns, 0)
+        Dim 內容總列 As Integer = If(內容Section?.NumberOfRows, 0)
+        Dim 內容總欄 As Integer = If(內容Section?.NumberOfColumns, 0)
+        If 內容總列 = 0 Then Return
 
         ' 取得明細表名稱(的原名與新名)
         Dim sheetName As String = ReplaceIllegalCharacters(theSchedule.Name)
@@ -44,8 +44,8 @@ Public Class RevitScheduleToExcelExporter
         Dim 迴圈列 = 1
 
         '處理標頭欄列
-        For r As Integer = 0 To 總列0 - 1
-            For c As Integer = 0 To 總欄0 - 1
+        For r As Integer = 0 To 標頭總列 - 1
+            For c As Integer = 0 To 標頭總欄 - 1
                 excelSheet.Cell(迴圈列, c + 1).Value = theSchedule.GetCellText(SectionType.Header, r, c)
                 excelSheet.Cell(迴圈列, c + 1).Style.Font.Bold = True
             Next
@@ -53,8 +53,8 @@ Public Class RevitScheduleToExcelExporter
         Next
 
         '處理內容欄列
-        For r As Integer = 0 To 總列 - 1
-            For c As Integer = 0 To 總欄 - 1
+        For r As Integer = 0 To 內容總列 - 1
+            For c As Integer = 0 To 內容總欄 - 1
                 excelSheet.Cell(迴圈列, c + 1).Value = theSchedule.GetCellText(SectionType.Body, r, c)
             Next
             迴圈列 += 1
