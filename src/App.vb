@@ -142,7 +142,7 @@ Public Class App
     '--------------更新--------------
     Private Function CheckHasNewVersion() As Boolean
         Try
-            Dim localVer As New Version(Assembly.GetExecutingAssembly().GetName().Version.ToString())
+            Dim localVer As Version = Assembly.GetExecutingAssembly().GetName().Version
 
             Using client As New Net.WebClient()
                 ' Any download or parse error lands in the Catch and means no update button. An

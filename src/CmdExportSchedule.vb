@@ -50,7 +50,7 @@ Imports System.Resources
                 Continue For
             End If
 
-            Dim sh As ViewSchedule = DirectCast(doc.GetElement(el.Id), ViewSchedule)
+            Dim sh As ViewSchedule = DirectCast(el, ViewSchedule)
             If sh Is Nothing Then Continue For
 
             Dim s As TableSectionData = sh.GetTableData().GetSectionData(SectionType.Body)

@@ -456,11 +456,7 @@ Partial Public Class FrmFilterSync
         End If
 
         ' Update the DataGridView after the checkbox state is fully updated
-        Me.BeginInvoke(
-            CType(Sub()
-                      RefreshFilterPropsTable()
-                  End Sub, MethodInvoker)
-        )
+        Me.BeginInvoke(New MethodInvoker(AddressOf RefreshFilterPropsTable))
     End Sub
 
     ''' <summary>

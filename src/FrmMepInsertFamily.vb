@@ -376,10 +376,7 @@ Public Class FrmMepInsertFamily
 
 
         ''############ LOAD dữ liệu
-        Dim dataCadFileArray() As String
-        dataCadFileArray = RevitAPIUtils.GetCadFileNames(_doc)
-
-        Me.cmbCadFile.Items.AddRange(dataCadFileArray)
+        Me.cmbCadFile.Items.AddRange(RevitAPIUtils.GetCadFileNames(_doc))
         If cmbCadFile.Items.Count > 0 Then
             cmbCadFile.SelectedIndex = 0
         End If

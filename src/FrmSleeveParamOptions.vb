@@ -62,8 +62,7 @@ Public Class FrmSleeveParamOptions
         Dim primaryColor = Color.FromArgb(0, 123, 255)
         Dim primaryHover = Color.FromArgb(0, 105, 217)
         Dim accentColor = Color.FromArgb(90, 98, 104)
-        Dim lineColor As New Color() ' 先宣告
-        lineColor = Color.FromArgb(210, 214, 220)
+        Dim lineColor = Color.FromArgb(210, 214, 220)
 
         lblTitle = New Label With {
             .Text = "套管參數設定",

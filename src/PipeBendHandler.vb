@@ -45,7 +45,7 @@ Public Class PipeBendHandler
                     If TypeOf owner Is FamilyInstance Then
                         Dim fi = CType(owner, FamilyInstance)
                         If Not usedCouplings.Contains(fi.Id) Then
-                            Dim symbol = fi?.Symbol
+                            Dim symbol = fi.Symbol
                             If symbol IsNot Nothing AndAlso symbol.Family.Parameter(BuiltInParameter.FAMILY_CONTENT_PART_TYPE).AsInteger() = 13 Then
                                 Dim connectors = fi.MEPModel.ConnectorManager.Connectors.Cast(Of Connector).ToList()
                                 Dim coupledPipes As New List(Of Tuple(Of MEPCurve, Connector))
@@ -79,10 +79,9 @@ Public Class PipeBendHandler
             tx.Commit()
         End Using
 
-        Dim offsetValue = Me.Offset
         Dim angleRad = Me.Angle * Math.PI / 180
-        Dim retreat = If(Math.Tan(angleRad) <> 0, Math.Abs(offsetValue / Math.Tan(angleRad) / 2), 0)
-        Dim tolerance = Math.Abs(offsetValue) * 0.5
+        Dim retreat = If(Math.Tan(angleRad) <> 0, Math.Abs(Offset / Math.Tan(angleRad) / 2), 0)
+        Dim tolerance = Math.Abs(Offset) * 0.5
 
         ' 4. 批次處理管線
         Dim processedMainPipes As New HashSet(Of ElementId)
@@ -103,7 +102,7 @@ Public Class PipeBendHandler
                     Dim sel2 = pipeZMap(pipeA.Id)(1)
                     Dim connA_Z = endA.Z
                     If Math.Abs(connA_Z - sel1) < tolerance AndAlso Math.Abs(connA_Z - sel2) < tolerance Then
-                        endA = endA.Add(New XYZ(0, 0, offsetValue))
+                        endA = endA.Add(New XYZ(0, 0, Offset))
                         SetMepCurveOffset(pipeA, Me.Offset)
                         processedMainPipes.Add(pipeA.Id)
                     End If
@@ -113,7 +112,7 @@ Public Class PipeBendHandler
                     Dim sel2 = pipeZMap(pipeB.Id)(1)
                     Dim connB_Z = endB.Z
                     If Math.Abs(connB_Z - sel1) < tolerance AndAlso Math.Abs(connB_Z - sel2) < tolerance Then
-                        endB = endB.Add(New XYZ(0, 0, offsetValue))
+                        endB = endB.Add(New XYZ(0, 0, Offset))
                         SetMepCurveOffset(pipeB, Me.Offset)
                         processedMainPipes.Add(pipeB.Id)
                     End If
