@@ -51,7 +51,6 @@ Imports System.Resources
             End If
 
             Dim sh As ViewSchedule = DirectCast(el, ViewSchedule)
-            If sh Is Nothing Then Continue For
 
             Dim s As TableSectionData = sh.GetTableData().GetSectionData(SectionType.Body)
             If s Is Nothing Then Continue For

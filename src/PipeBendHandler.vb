@@ -80,8 +80,8 @@ Public Class PipeBendHandler
         End Using
 
         Dim angleRad = Me.Angle * Math.PI / 180
-        Dim retreat = If(Math.Tan(angleRad) <> 0, Math.Abs(Offset / Math.Tan(angleRad) / 2), 0)
-        Dim tolerance = Math.Abs(Offset) * 0.5
+        Dim retreat = If(Math.Tan(angleRad) <> 0, Math.Abs(Me.Offset / Math.Tan(angleRad) / 2), 0)
+        Dim tolerance = Math.Abs(Me.Offset) * 0.5
 
         ' 4. 批次處理管線
         Dim processedMainPipes As New HashSet(Of ElementId)
@@ -102,7 +102,7 @@ Public Class PipeBendHandler
                     Dim sel2 = pipeZMap(pipeA.Id)(1)
                     Dim connA_Z = endA.Z
                     If Math.Abs(connA_Z - sel1) < tolerance AndAlso Math.Abs(connA_Z - sel2) < tolerance Then
-                        endA = endA.Add(New XYZ(0, 0, Offset))
+                        endA = endA.Add(New XYZ(0, 0, Me.Offset))
                         SetMepCurveOffset(pipeA, Me.Offset)
                         processedMainPipes.Add(pipeA.Id)
                     End If
@@ -112,7 +112,7 @@ Public Class PipeBendHandler
                     Dim sel2 = pipeZMap(pipeB.Id)(1)
                     Dim connB_Z = endB.Z
                     If Math.Abs(connB_Z - sel1) < tolerance AndAlso Math.Abs(connB_Z - sel2) < tolerance Then
-                        endB = endB.Add(New XYZ(0, 0, Offset))
+                        endB = endB.Add(New XYZ(0, 0, Me.Offset))
                         SetMepCurveOffset(pipeB, Me.Offset)
                         processedMainPipes.Add(pipeB.Id)
                     End If
